@@ -288,7 +288,7 @@ Partial Module ModProc
                                 ' summary row. New detail rows take this key and the summary
                                 ' row's price.
                                 sRowKey = mGrid(iMainRow, "FRowKey")
-                                mPrice = mGrid("FPrice")
+                                mPrice = mGrid(iMainRow, "FPrice")
                             Else
                                 Dim mMainRow As EasyGrid.RowCollection.Row
                                 mMainRow = mGrid.Rows.Add()
