@@ -7,8 +7,8 @@ Imports 中易服装鞋业进销存管理系统
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' A test class gets a fresh database, made from stubs/sqlserver.sql, src/schema.sql and its own
-''' rows, and the program started on it as Sub Main starts it, without the login dialog. A timer
+''' A test gets a fresh database, a copy of its class's, made from stubs/sqlserver.sql, src/schema.sql
+''' and the class's own rows, and the program started on it as Sub Main starts it, without the login dialog. A timer
 ''' plays the person at the dialogs a test opens: Answer queues what to do with each; any other
 ''' dialog is cancelled and fails the test.
 ''' </summary>
@@ -27,19 +27,22 @@ Public MustInherit Class ProgramTest
     Protected Sub New(Optional ByVal Rows As String = "")
         AddHandler Timer.Tick, AddressOf Tick
         Timer.Start()
-        If Me.GetType.Name = CurrentClass Then Return
-        CurrentClass = Me.GetType.Name
-        Dim Name As String = CurrentClass.ToLower
-        Dim Root As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not File.Exists(Path.Combine(Root, "src", "schema.sql"))
-            Root = Path.GetDirectoryName(Root.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim Account As New NpgsqlConnectionStringBuilder(ConfigurationManager.AppSettings("ConnectionString"))
-        NpgsqlConnection.ClearAllPools()
-        Execute(Account.ConnectionString, "Drop Database If Exists " & Name & " With (Force); Create Database " & Name)
-        Account.Database = Name
-        Execute(Account.ConnectionString, File.ReadAllText(Path.Combine(Root, "stubs", "sqlserver.sql")) & File.ReadAllText(Path.Combine(Root, "src", "schema.sql")) & Rows)
-        If Cnn Is Nothing Then ModMain.Open(Account.ConnectionString) Else Cnn.Open(Account.ConnectionString)
+        Dim Server As New NpgsqlConnectionStringBuilder(ConfigurationManager.AppSettings("ConnectionString")) With {.Pooling = False}
+        Dim Name As String = Me.GetType.Name.ToLower
+        If Name <> CurrentClass Then
+            CurrentClass = Name
+            Dim Root As String = AppDomain.CurrentDomain.BaseDirectory
+            While Not File.Exists(Path.Combine(Root, "src", "schema.sql"))
+                Root = Path.GetDirectoryName(Root.TrimEnd(Path.DirectorySeparatorChar))
+            End While
+            Execute(Server.ConnectionString, "Drop Database If Exists " & Name & "_t With (Force); Create Database " & Name & "_t")
+            Execute(New NpgsqlConnectionStringBuilder(Server.ConnectionString) With {.Database = Name & "_t"}.ConnectionString,
+                File.ReadAllText(Path.Combine(Root, "stubs", "sqlserver.sql")) & File.ReadAllText(Path.Combine(Root, "src", "schema.sql")) & Rows)
+        End If
+        If Cnn IsNot Nothing Then Cnn.Open(Server.ConnectionString)
+        Execute(Server.ConnectionString, "Drop Database If Exists " & Name & " With (Force); Create Database " & Name & " Template " & Name & "_t")
+        Server.Database = Name
+        If Cnn Is Nothing Then ModMain.Open(Server.ConnectionString) Else Cnn.Open(Server.ConnectionString)
         Assert.True(EasyUser.Login("admin", "admin"))
         ModMain.Begin()
     End Sub
@@ -77,6 +80,15 @@ Public MustInherit Class ProgramTest
         Next
         Assert.Empty(Unexpected)
         Assert.Empty(Pending)
+    End Sub
+
+    ''' <summary>Values compared as the program compares them: 1, 1D and "1" alike, Nothing and 0.</summary>
+    Protected Shared Sub AssertValues(ByVal Expected As IEnumerable, ByVal Actual As IEnumerable)
+        Dim E() As Object = Expected.Cast(Of Object).ToArray, A() As Object = Actual.Cast(Of Object).ToArray
+        Assert.Equal(E.Length, A.Length)
+        For i As Integer = 0 To E.Length - 1
+            Assert.True(E(i) = A(i), "at " & i & ": expected " & E(i) & ", got " & A(i))
+        Next
     End Sub
 
     ''' <summary>A bill's window, opened as the person opens it, on a new record.</summary>

@@ -62,8 +62,9 @@ Namespace Easy.Win
             Get
                 Dim Source As DataTable = If(Buffer = BufferNameEnum.Deleted, DeletedTable, Table)
                 Dim i As Integer = If(Row Is Nothing, mRow, CInt(Row))
-                If i < 0 OrElse i >= Source.Rows.Count Then Return Nothing
-                Return GetValue(Source.Rows(i), FieldOf(Col))
+                If i >= 0 AndAlso i < Source.Rows.Count Then Return GetValue(Source.Rows(i), FieldOf(Col))
+                ' No such row: its cells read as empty ones.
+                Return If(Source.Columns.Contains(FieldOf(Col)) AndAlso IsNumericType(Source.Columns(FieldOf(Col)).DataType), CObj(0), Nothing)
             End Get
             Set(ByVal value As Object)
                 SetValue(If(Row Is Nothing, mRow, CInt(Row)), FieldOf(Col), value)

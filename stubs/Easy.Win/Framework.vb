@@ -6,14 +6,15 @@ Imports Easy.Win.DB
 Namespace Easy.Win
     Friend Module Framework
         ''' <summary>
-        ''' "@DB:" and a query whose [Name] are passed as parameters, run on the program's connection;
+        ''' "@DB:" and a query whose [Name] are passed as parameters (numbers as numeric), run on the program's connection;
         ''' else names joined by +, summed, an empty value counting 0.
         ''' </summary>
         Friend Function Evaluate(ByVal Expression As String, ByVal Resolve As Func(Of String, Object)) As Object
             If Expression.StartsWith("@DB:") Then
                 Dim Values As New List(Of Object)
                 Dim SQL As String = Regex.Replace(Expression.Substring(4), "\[([\w.]+)\]", Function(M)
-                                                                                              Values.Add(Resolve(M.Groups(1).Value))
+                                                                                              Dim Value As Object = Resolve(M.Groups(1).Value)
+                                                                                              Values.Add(If(TypeOf Value Is Double OrElse TypeOf Value Is Single, CDec(Value), Value))
                                                                                               Return "@p" & (Values.Count - 1)
                                                                                           End Function)
                 Return EasyDB.Main.GetSingleValue(SQL, Values.ToArray)
