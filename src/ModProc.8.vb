@@ -40,7 +40,7 @@ Partial Module ModProc
                 End Select
             Case "BatchSaleOut"
                 Select Case e.Name
-                    Case "Bill_SaleOutput_DetailSum"
+                    Case "DetailSumGrid"
                         Select Case e.Col
                             Case e.Grid.Cols.IndexOf("FMaterielID", True)
                                 ' This is the batch counterpart of the lookup above: the latest

@@ -47,7 +47,7 @@ Namespace Easy.Win.EasyBill
         Private ReadOnly Panel As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoScroll = True}
         Private mOperateMode As OperateModeEnum
 
-        ''' <summary>ForPrint opens the grids the template keeps for printing instead of the others.</summary>
+        ''' <summary>ForPrint opens the grids the template keeps for printing too, before the others.</summary>
         Public Sub New(ByVal TemplateID As String, ByVal BaseTable As String, ByVal KeyField As String, Optional ByVal ForPrint As Boolean = False)
             Me.TemplateID = TemplateID
             Me.BaseTable = BaseTable
@@ -73,9 +73,9 @@ Namespace Easy.Win.EasyBill
                 Next
             End If
             Panel.Controls.AddRange(Items.ToArray)
-            For Each R As DataRow In Cnn.GetDataTable("Select * from t_TemplateGrid Where FTemplateID=@p0 And FPrint=@p1 Order By FOrder", TemplateID, If(ForPrint, 1, 0)).Rows
+            For Each R As DataRow In Cnn.GetDataTable("Select * from t_TemplateGrid Where FTemplateID=@p0 And (FPrint=0 Or @p1) Order By FPrint Desc,FOrder", TemplateID, ForPrint).Rows
                 Dim G As New EasyGrid With {.Name = R("FGridName"), .UpdateTableName = R("FUpdateTable") & "", .FillMap = R("FFillMap") & "", .LoadSQL = R("FLoadSQL") & "", .Owner = Me}
-                If G.UpdateTableName <> "" Then G.Fill(Cnn.GetDataTable("Select * from " & G.UpdateTableName & " Where 1=0"))
+                If G.UpdateTableName <> "" AndAlso G.LoadSQL = "" Then G.Fill(Cnn.GetDataTable("Select * from " & G.UpdateTableName & " Where 1=0"))
                 ' FColumns: "Field" or "Field=Expression", joined by ";".
                 For Each Col As String In (R("FColumns") & "").Split(";"c)
                     If Col = "" Then Continue For

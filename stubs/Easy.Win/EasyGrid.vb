@@ -27,7 +27,7 @@ Namespace Easy.Win
         Friend FillMap As String
         ''' <summary>The query a record's rows are read with, its key as @p0; "" for the update table's rows.</summary>
         Friend LoadSQL As String = ""
-        Private WithEvents View As New DataGridView With {.Dock = DockStyle.Fill}
+        Private WithEvents View As New DataGridView With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False}
         Private mRow As Integer = -1
         Public ReadOnly Rows As RowCollection
         Public ReadOnly Cols As ColumnCollection

@@ -56,7 +56,7 @@ Namespace Easy.Win
     ''' <summary>The one plain list dialog behind every selection: OK gives the chosen rows.</summary>
     Public Class SelectDialog
         Inherits Form
-        Public ReadOnly Grid As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
+        Public ReadOnly Grid As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
 
         Private Sub New(ByVal Data As DataTable, ByVal MultiSelect As Boolean)
             Text = "选择"

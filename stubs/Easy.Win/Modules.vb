@@ -125,20 +125,21 @@ Namespace Easy.Win.EasyPrint
             End Using
         End Sub
 
-        ''' <summary>The items, one "name: value" a line, then each grid: captions, rows and sums.</summary>
+        ''' <summary>The items, one "name: value" a line, then the first grid: captions, rows and sums.</summary>
         Private Function PrintText(ByVal TemplateName As String, ByVal Window As DataWindow, ByVal Title As String) As String
             Dim Text As New System.Text.StringBuilder(Title & " (" & TemplateName & ")" & vbCrLf)
             For Each E As Input.EasyEditor In Window.Items
                 Text.AppendLine(E.Name & ": " & CStr(If(E.Expression = "", E.Value, Window.BaseItemValue(E.Name))))
             Next
-            For Each Grid As EasyGrid In Window.Grids
+            Dim Grid As EasyGrid = Window.Grid
+            If Grid IsNot Nothing Then
                 Dim Cols As List(Of EasyGrid.Column) = Grid.Cols.All
                 Text.AppendLine(String.Join(vbTab, Cols.ConvertAll(Function(C) If(C.Caption, C.FieldName))))
                 For Each R As DataRow In Grid.Table.Rows
                     Text.AppendLine(String.Join(vbTab, Cols.ConvertAll(Function(C) CStr(Grid.GetValue(R, C.FieldName)))))
                 Next
                 Text.AppendLine(String.Join(vbTab, Cols.ConvertAll(Function(C) If(C.Footer1 = "sum", CStr(C.Footer1Value), ""))))
-            Next
+            End If
             Return Text.ToString
         End Function
     End Module
