@@ -183,7 +183,7 @@ Namespace Easy.Win.EasyBill
             If BillEvents IsNot Nothing Then BillEvents.DoSetCommandState(Me, Args(New SetCommandStateEventArgs With {.Commands = Commands, .OperateMode = Mode}))
         End Sub
 
-        ''' <summary>Starts a new record: dates are today's, the maker and store the login's, numbers 0.</summary>
+        ''' <summary>Starts a new record: dates are today, the maker and store the login's, numbers 0.</summary>
         Public Sub AddNew()
             Dim User As UserManager = UserManager.Current
             For Each E As EasyEditor In Items
@@ -191,12 +191,13 @@ Namespace Easy.Win.EasyBill
                 E.Value = Nothing
                 If E.ColumnType Is Nothing Then Continue For
                 Select Case E.Name.ToUpper
-                    Case "FDATE", "FMAKEDATE" : E.Value = User.GetServerDate()
                     Case "FMAKER" : E.Value = User.GetLoginUserRealName()
                     Case "FSTOREID" : E.Value = User.LoginStoreID
                     Case "FBILLTYPE" : E.Value = TemplateID
                     Case "FPERIOD" : E.Value = "000000"
-                    Case Else : If IsNumericType(E.ColumnType) Then E.Value = 0
+                    Case Else
+                        If IsNumericType(E.ColumnType) Then E.Value = 0
+                        If E.ColumnType Is GetType(Date) Then E.Value = User.GetServerDate()
                 End Select
             Next
             For Each G As EasyGrid In Grids
