@@ -11,6 +11,7 @@ Public Class frmGetColorSizeDetail
 
     Public Sub New()
         Text = "选择颜色尺码"
+        Size = New Size(640, 420)
         Dim btnOK As New Button With {.Text = "确定", .DialogResult = DialogResult.OK}
         Dim Panel As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
         Panel.Controls.AddRange({btnOK, New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel}})

@@ -9,6 +9,7 @@ Public Class frmInitInput
 
     Public Sub New()
         Text = "期初数管理"
+        Size = New Size(640, 420)
         Dim btnOK As New Button With {.Text = "保存", .DialogResult = DialogResult.OK}
         Dim Panel As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
         Panel.Controls.AddRange({cboStorage, btnOK, New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel}})

@@ -5,6 +5,7 @@ Public Class frmLoadTemp
 
     Public Sub New()
         Text = "装载暂存"
+        Size = New Size(640, 420)
         Dim btnOK As New Button With {.Text = "确定", .DialogResult = DialogResult.OK}
         Dim Panel As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True}
         Panel.Controls.AddRange({btnOK, New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel}})

@@ -6,6 +6,7 @@ Public Class frmShift
 
     Public Sub New()
         Text = "日终结算"
+        Size = New Size(640, 420)
         Controls.Add(EasyGrid1)
         Controls.Add(Label1)
         EasyGrid1.Fill(Cnn.GetDataTable("Select p.FPayType,sum(p.FMoney) as FMoney from Bill_SaleOutput_Base a inner join Bill_SaleOutput_Pay p on a.FBillID=p.FBillID" &

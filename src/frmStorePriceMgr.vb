@@ -7,6 +7,7 @@ Public Class frmStorePriceMgr
 
     Public Sub New()
         Text = "门店价格管理"
+        Size = New Size(640, 420)
         Dim btnOK As New Button With {.Text = "保存", .DialogResult = DialogResult.OK}
         Dim Panel As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
         Panel.Controls.AddRange({cboStore, btnOK, New Button With {.Text = "取消", .DialogResult = DialogResult.Cancel}})
@@ -32,7 +33,13 @@ Public Class frmStorePriceMgr
             Dim Store As Integer = CInt(cboStore.SelectedValue)
             For i As Integer = 0 To EasyGrid1.Rows.Count - 1
                 Dim Values() As Object = {EasyGrid1.Item(i, "FMaterielID"), Store, EasyGrid1.Item(i, "FSalePrice"), EasyGrid1.Item(i, "FBatchPrice")}
-                If Val(Values(2) & "") <> Val(Loaded.Rows(i)("FSalePrice") & "") OrElse Val(Values(3) & "") <> Val(Loaded.Rows(i)("FBatchPrice") & "") Then
+                Dim Changed As Boolean = False
+                For j As Integer = 2 To 3
+                    ' A price left as it was keeps its value, an empty one too.
+                    Dim Shown As Object = Loaded.Rows(i)(If(j = 2, "FSalePrice", "FBatchPrice"))
+                    If Val(Values(j) & "") = Val(Shown & "") Then Values(j) = Shown Else Changed = True
+                Next
+                If Changed Then
                     Cnn.Execute("Delete from Product_Price Where FMaterielID=@p0 And FStoreID=@p1 And FDate=current_date", Values)
                     Cnn.Execute("Insert into Product_Price(FMaterielID,FStoreID,FDate,FSalePrice,FBatchPrice)Values(@p0,@p1,current_date,@p2,@p3)", Values)
                 End If

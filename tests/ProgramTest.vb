@@ -66,7 +66,8 @@ Public MustInherit Class ProgramTest
         If Top Is Nothing OrElse Top Is Answered Then Return
         Answered = Top
         If Pending.Count > 0 Then
-            Pending.Dequeue()(Top)
+            ' After this tick: an answer may open the next dialog, which a later tick answers.
+            Top.BeginInvoke(Pending.Dequeue(), Top)
         Else
             Unexpected.Add(Top.Text & " " & String.Join(" ", Top.Controls.Cast(Of Control).Select(Function(C) C.Text)))
             Top.DialogResult = DialogResult.Cancel

@@ -57,6 +57,12 @@ Namespace Easy.Win
             If e.RowIndex >= 0 Then mRow = e.RowIndex
         End Sub
 
+        ''' <summary>Shows the table in the view again, with the columns added since.</summary>
+        Private Sub ShowTable()
+            View.DataSource = Nothing
+            View.DataSource = Table
+        End Sub
+
         ''' <summary>A missing row means the current one; Col is a field name or a column index.</summary>
         Public Property Item(Optional ByVal Row As Object = Nothing, Optional ByVal Col As Object = Nothing, Optional ByVal Buffer As BufferNameEnum = BufferNameEnum.Current, Optional ByVal NoRowGivesNothing As Boolean = True) As Object
             Get
@@ -156,6 +162,7 @@ Namespace Easy.Win
                 If AddColumns AndAlso Cols.Find(Names(C.ColumnName)) Is Nothing Then
                     Table.Columns.Add(Names(C.ColumnName), C.DataType)
                     Cols.Add().FieldName = Names(C.ColumnName)
+                    ShowTable()
                 End If
             Next
             For Each R As DataRow In Data.Rows
@@ -352,7 +359,7 @@ Namespace Easy.Win
                 All.Clear()
                 Grid.Table = New DataTable
                 Grid.DeletedTable = New DataTable
-                Grid.View.DataSource = Grid.Table
+                Grid.ShowTable()
                 Grid.mRow = -1
             End Sub
         End Class
@@ -399,7 +406,10 @@ Namespace Easy.Win
                 End Get
                 Set(ByVal value As String)
                     mFieldName = value
-                    If Not Grid.Table.Columns.Contains(value) Then Grid.Table.Columns.Add(value, GetType(Object))
+                    If Not Grid.Table.Columns.Contains(value) Then
+                        Grid.Table.Columns.Add(value, GetType(Object))
+                        Grid.ShowTable()
+                    End If
                 End Set
             End Property
 
