@@ -185,8 +185,9 @@ Namespace Easy.Win
         Public Sub FinishEditing()
         End Sub
 
+        ''' <summary>Scrolls the view to a row; the current row stays as it is.</summary>
         Public Sub ScrollToRow(ByVal Row As Integer)
-            mRow = Row
+            If Row >= 0 AndAlso Row < View.Rows.Count AndAlso View.DisplayedRowCount(False) > 0 Then View.FirstDisplayedScrollingRowIndex = Row
         End Sub
 
         Public Class Cell
@@ -366,13 +367,11 @@ Namespace Easy.Win
 
         Public Class Column
             Public Enum FieldTypeEnum
-                Text
                 [Decimal]
                 Numeric
             End Enum
 
             Public Enum AlignEnum
-                LeftCenter
                 CenterCenter
                 RightCenter
             End Enum

@@ -6,12 +6,10 @@ Imports Npgsql
 Namespace Easy.Win.EasyUser
     Public Enum DBKeyDataType
         Int32
-        [String]
     End Enum
 
     Public Enum DBKeyAddOrEdit
         Add
-        Edit
     End Enum
 
     Public Class UserManager
@@ -71,15 +69,15 @@ Namespace Easy.Win.EasyUser
 
         ''' <summary>UserID 0 is the user logged in; ShowMessage: the refusal is said here.</summary>
         Public Function CheckIsAdministrator(ByVal UserID As Integer, ByVal ShowMessage As Boolean) As Boolean
-            Return Refuse(IsAdministrator(UserID), ShowMessage, "对不起，只有系统管理员才能执行此操作！")
+            Return Granted(IsAdministrator(UserID), ShowMessage, "对不起，只有系统管理员才能执行此操作！")
         End Function
 
         Public Function CheckEnabledExtend(ByVal RightCode As String, ByVal ShowMessage As Boolean, ByVal UserID As Integer) As Boolean
-            Return Refuse(HasRight("Extend:" & RightCode, UserID), ShowMessage, "对不起，您没有此权限！")
+            Return Granted(HasRight("Extend:" & RightCode, UserID), ShowMessage, "对不起，您没有此权限！")
         End Function
 
         Public Function CheckEnabledBillCommand(ByVal TemplateID As String, ByVal CommandName As String, ByVal ShowMessage As Boolean, ByVal Owner As Object, ByVal UserID As Integer) As Boolean
-            Return Refuse(HasRight(TemplateID & ":" & CommandName, UserID), ShowMessage, "对不起，您没有此权限！")
+            Return Granted(HasRight(TemplateID & ":" & CommandName, UserID), ShowMessage, "对不起，您没有此权限！")
         End Function
 
         Private Function IsAdministrator(ByVal ID As Integer) As Boolean
@@ -91,7 +89,7 @@ Namespace Easy.Win.EasyUser
             Return IsAdministrator(ID) OrElse CInt(EasyDB.Main.GetSingleValue("Select count(*) from t_UserRight Where FUserID=@p0 And FRight=@p1", If(ID = 0, UserID, ID), Right)) > 0
         End Function
 
-        Private Function Refuse(ByVal Allowed As Boolean, ByVal ShowMessage As Boolean, ByVal Message As String) As Boolean
+        Private Function Granted(ByVal Allowed As Boolean, ByVal ShowMessage As Boolean, ByVal Message As String) As Boolean
             If Not Allowed AndAlso ShowMessage Then MsgBox(Message, MsgBoxStyle.Exclamation, "提示")
             Return Allowed
         End Function

@@ -95,7 +95,6 @@ End Namespace
 
 Namespace Easy.Win.EasyPrint
     Public Enum PrintTemplateClassEnum
-        Bill
         Label
     End Enum
 
