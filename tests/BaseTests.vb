@@ -14,7 +14,7 @@ Public Class BaseTests
             insert into Materiel_Stock(FStorageID,FMaterielID,FColorID,FSizeID,FStockNumber) values (1,1,1,1,2);")
     End Sub
 
-    Private Shared ReadOnly Property Events As Easy.Win.EasyBase.EventHandler
+    Private Shared ReadOnly Property BaseEvents As Easy.Win.EasyBase.EventHandler
         Get
             Return EasyBase.EventHandler
         End Get
@@ -28,7 +28,7 @@ Public Class BaseTests
     <Fact>
     Public Sub ProductCodeRebuildsEveryBarcode()
         Dim Editor As Easy.Win.EasyBase.DataEditor = EasyBase.OpenEditor("Mat", 1)
-        Events.RaiseBasicItemPropChanged(Editor, "FCode", "B200")
+        BaseEvents.RaiseBasicItemPropChanged(Editor, "FCode", "B200")
         Assert.Equal({"B2000138", "B2000139"}, Column(Editor, "Product_Detail", "FBarCode"))
     End Sub
 
@@ -37,7 +37,7 @@ Public Class BaseTests
         For Each Item In {("Mat", "FName", "中国服装", "ZGFZ"), ("Client", "FShortName", "中国A", "ZGA"), ("Store", "FName", "总店", "ZD")}
             Dim Editor As Easy.Win.EasyBase.DataEditor = EasyBase.OpenEditor(Item.Item1)
             Editor.AddNew()
-            Events.RaiseBasicItemPropChanged(Editor, Item.Item2, Item.Item3)
+            BaseEvents.RaiseBasicItemPropChanged(Editor, Item.Item2, Item.Item3)
             Assert.Equal(Item.Item4, Editor.ItemValue("FName_Spell"))
         Next
     End Sub
@@ -72,7 +72,7 @@ Public Class BaseTests
         Dim Editor As Easy.Win.EasyBase.DataEditor = EasyBase.OpenEditor("Mat")
         Editor.AddNew()
         Editor.ItemValue("FCode") = "P01"
-        Dim Click = Sub(Command As String) Events.RaiseBasicDataEditorCommandClick(Editor, Command)
+        Dim Click = Sub(Command As String) BaseEvents.RaiseBasicDataEditorCommandClick(Editor, Command)
         Click("btnAddSize")
         Click("btnAddColor")
         Dim Detail As EasyGrid = Editor.BasicDataWindow.Grid("Product_Detail")
@@ -103,10 +103,10 @@ Public Class BaseTests
         Dim Editor As Easy.Win.EasyBase.DataEditor = EasyBase.OpenEditor("Mat", 1)
         Editor.ItemValue("FCode") = "C300"
         Answer(No)
-        Events.RaiseBasicDataEditorCommandClick(Editor, "btnReBuildBarCode")
+        BaseEvents.RaiseBasicDataEditorCommandClick(Editor, "btnReBuildBarCode")
         Assert.Equal({"A1000138", "A1000139"}, Column(Editor, "Product_Detail", "FBarCode"))
         Answer(Yes)
-        Events.RaiseBasicDataEditorCommandClick(Editor, "btnReBuildBarCode")
+        BaseEvents.RaiseBasicDataEditorCommandClick(Editor, "btnReBuildBarCode")
         Assert.Equal({"C3000138", "C3000139"}, Column(Editor, "Product_Detail", "FBarCode"))
     End Sub
 
@@ -122,10 +122,10 @@ Public Class BaseTests
                                                             F.DialogResult = DialogResult.OK
                                                         End Sub, Action(Of Form))
         Answer(Choose("ProdLabel"), Cancel)
-        Events.RaiseBasicDataEditorCommandClick(Editor, "btnPrintLabel")
+        BaseEvents.RaiseBasicDataEditorCommandClick(Editor, "btnPrintLabel")
         Assert.False(File.Exists(PrintFile))
         Answer(Choose("ProdLabel"), No)
-        Events.RaiseBasicDataEditorCommandClick(Editor, "btnPrintLabel")
+        BaseEvents.RaiseBasicDataEditorCommandClick(Editor, "btnPrintLabel")
         Dim Page As String = File.ReadAllText(PrintFile)
         Assert.Equal(2, Split(Page, "(ProdLabel)").Length - 1)
         Assert.Contains("FBarCode: A1000138", Page)
@@ -134,7 +134,7 @@ Public Class BaseTests
                                              Preview = F.Controls(0).Text
                                              F.DialogResult = DialogResult.OK
                                          End Sub)
-        Events.RaiseBasicDataEditorCommandClick(Editor, "btnPrintLabel")
+        BaseEvents.RaiseBasicDataEditorCommandClick(Editor, "btnPrintLabel")
         For Each Line As String In {"FProductCode: A100", "FProductName: 夹克类", "FColorName: 红", "FSizeName: 38码", "FSizeName2: M", "FFabric: 棉", "FZXBZ1: True", "FBarCode: A1000138"}
             Assert.Contains(Line, Preview)
         Next

@@ -18,12 +18,6 @@ Public Class MatrixTests
             insert into Bill_SaleOrder_Base(FBillID,FBillNo,FClientID) values (1,'XO1',2); insert into Bill_SaleOrder_DetailSum(FBillID,FMaterielID,FNumber,FPrice) values (1,2,4,90);")
     End Sub
 
-    Private Shared ReadOnly Property Events As Easy.Win.EasyBill.EventHandler
-        Get
-            Return EasyBill.EventHandler
-        End Get
-    End Property
-
     ''' <summary>A summary row of the product, with quantities typed into the matrix: {colour, size, quantity}, ….</summary>
     Private Shared Sub Enter(ByVal Bill As Easy.Win.EasyBill.DataWindow, ByVal Product As Integer, ByVal ParamArray Cells()() As Integer)
         Events.RaiseCommandClick(Bill, "cmdAddRow")

@@ -68,7 +68,7 @@ Public Class MenuTests
                    F.DialogResult = DialogResult.OK
                End Sub)
         Click("MatInitMgr")
-        Assert.Equal({"1/10/15", "2/4/4"}, Cnn.GetDataTable("Select FColorID,FInitNumber,FStockNumber from Materiel_Stock Where FStorageID=1 Order By FColorID").Rows.Cast(Of DataRow).Select(Function(R) String.Join("/", R.ItemArray.Select(Function(V) Val(V & "")))))
+        Assert.Equal({"1/10/15", "2/4/4"}, Rows("Select FColorID,FInitNumber,FStockNumber from Materiel_Stock Where FStorageID=1 Order By FColorID"))
     End Sub
 
     <Fact>
@@ -108,7 +108,7 @@ Public Class MenuTests
                    F.DialogResult = DialogResult.OK
                End Sub)
         Click("cmdSavePointStock")
-        Assert.Equal({"1/1/5"}, Cnn.GetDataTable("Select FMaterielID,FColorID,FStockNumber from Materiel_Stock_Check Where FDate=current_date").Rows.Cast(Of DataRow).Select(Function(R) String.Join("/", R.ItemArray.Select(Function(V) Val(V & "")))))
+        Assert.Equal({"1/1/5"}, Rows("Select FMaterielID,FColorID,FStockNumber from Materiel_Stock_Check Where FDate=current_date"))
     End Sub
 
     <Fact>

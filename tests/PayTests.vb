@@ -12,12 +12,6 @@ Public Class PayTests
             insert into Bill_SaleOutput_Base(FBillID,FBillNo,FDate,FClientID,FMoney,FGatherMoney,FCheck1) values (1,'XS1','2026-02-01',2,200,50,1),(2,'XS2','2026-01-01',2,80,0,1);")
     End Sub
 
-    Private Shared ReadOnly Property Events As Easy.Win.EasyBill.EventHandler
-        Get
-            Return EasyBill.EventHandler
-        End Get
-    End Property
-
     ''' <summary>A payment to provider 1 of type 1 with its open bills listed, or a collection from client 2.</summary>
     Private Shared Function Listed(ByVal Template As String, Optional ByVal Who As Integer = 0, Optional ByVal Type As Integer = 1) As Easy.Win.EasyBill.BillDataWindow
         Dim Bill As Easy.Win.EasyBill.BillDataWindow = NewBill(Template)

@@ -92,6 +92,17 @@ Public MustInherit Class ProgramTest
         Next
     End Sub
 
+    Protected Shared ReadOnly Property Events As Easy.Win.EasyBill.EventHandler
+        Get
+            Return EasyBill.EventHandler
+        End Get
+    End Property
+
+    ''' <summary>A query's rows, each its values as numbers joined by "/".</summary>
+    Protected Shared Function Rows(ByVal SQL As String, ByVal ParamArray Values() As Object) As String()
+        Return Cnn.GetDataTable(SQL, Values).Rows.Cast(Of DataRow).Select(Function(R) String.Join("/", R.ItemArray.Select(Function(V) Val(V & "")))).ToArray
+    End Function
+
     ''' <summary>A bill's window, opened as the person opens it, on a new record.</summary>
     Protected Shared Function NewBill(ByVal TemplateID As String) As EasyBill.BillDataWindow
         Dim Window As EasyBill.BillDataWindow = EasyBill.OpenBill(TemplateID).DataWindow

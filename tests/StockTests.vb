@@ -17,12 +17,6 @@ Public Class StockTests
             insert into Bill_StorageCheckInput_Detail(FBillID,FMaterielID,FColorID,FSizeID,FNumber) values (1,1,1,1,2),(1,1,2,1,1),(1,3,1,1,2),(2,1,1,1,100);")
     End Sub
 
-    Private Shared ReadOnly Property Events As Easy.Win.EasyBill.EventHandler
-        Get
-            Return EasyBill.EventHandler
-        End Get
-    End Property
-
     ''' <summary>A count of storage 1 for today, saved with summary rows {product, price} and their detail rows {product, colour, book, counted}.</summary>
     Private Shared Function CountBill(ByVal Summary As Integer()(), ByVal ParamArray Detail As Integer()()) As Easy.Win.EasyBill.BillDataWindow
         Dim ID As Integer = EasyUser.GetDBKey("Bill_StorageCheck_Base", "FBillID")
@@ -36,10 +30,6 @@ Public Class StockTests
         Dim Bill As Easy.Win.EasyBill.BillDataWindow = EasyBill.OpenBill("CheckBill").DataWindow
         Bill.MoveToRecord(ID)
         Return Bill
-    End Function
-
-    Private Shared Function Rows(ByVal SQL As String, ByVal ParamArray Values() As Object) As String()
-        Return Cnn.GetDataTable(SQL, Values).Rows.Cast(Of DataRow).Select(Function(R) String.Join("/", R.ItemArray.Select(Function(V) Val(V & "")))).ToArray
     End Function
 
     Private Shared Function Cells(ByVal Grid As EasyGrid, ByVal ParamArray Fields() As String) As IEnumerable(Of String)

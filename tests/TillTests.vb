@@ -14,12 +14,6 @@ Public Class TillTests
             insert into Bill_Discount_Base values (1,'八五折',0.85,0),(2,'减10',0,10); insert into Bill_Discount_Detail values (2,2);")
     End Sub
 
-    Private Shared ReadOnly Property Events As Easy.Win.EasyBill.EventHandler
-        Get
-            Return EasyBill.EventHandler
-        End Get
-    End Property
-
     Private Shared Function Scan(ByVal Bill As EasyBill.BillDataWindow, ByVal BarCode As String) As EasyGrid
         Bill.BaseItemEditor("BarCode").Text = BarCode
         Events.RaiseBaseItemKeyDown(Bill, "BarCode", Keys.Enter)
