@@ -75,7 +75,11 @@ Namespace Easy.Win.EasyBill
             Panel.Controls.AddRange(Items.ToArray)
             For Each R As DataRow In Cnn.GetDataTable("Select * from t_TemplateGrid Where FTemplateID=@p0 And (FPrint=0 Or @p1) Order By FPrint Desc,FOrder", TemplateID, ForPrint).Rows
                 Dim G As New EasyGrid With {.Name = R("FGridName"), .UpdateTableName = R("FUpdateTable") & "", .FillMap = R("FFillMap") & "", .LoadSQL = R("FLoadSQL") & "", .Owner = Me}
-                If G.UpdateTableName <> "" AndAlso G.LoadSQL = "" Then G.Fill(Cnn.GetDataTable("Select * from " & G.UpdateTableName & " Where 1=0"))
+                If G.UpdateTableName <> "" AndAlso G.LoadSQL = "" Then
+                    Dim Schema As DataTable = Cnn.GetDataTable("Select * from " & G.UpdateTableName & " Where 1=0")
+                    G.UpdateColumns = Schema.Columns.Cast(Of DataColumn).ToArray
+                    G.Fill(Schema)
+                End If
                 ' FColumns: "Field" or "Field=Expression", joined by ";".
                 For Each Col As String In (R("FColumns") & "").Split(";"c)
                     If Col = "" Then Continue For
@@ -252,9 +256,9 @@ Namespace Easy.Win.EasyBill
                     Values.Add(CurBillID)
                     Cnn.Execute("Update " & BaseTable & " set " & String.Join(",", Columns.Select(Function(E, i) E.Name & "=@p" & i)) & " Where " & KeyField & "=@p" & Columns.Count, Values.ToArray)
                 End If
-                For Each G As EasyGrid In Grids.FindAll(Function(X) X.UpdateTableName <> "")
+                For Each G As EasyGrid In Grids.FindAll(Function(X) X.UpdateColumns IsNot Nothing)
                     Cnn.Execute("Delete from " & G.UpdateTableName & " Where " & KeyField & "=@p0", CurBillID)
-                    Dim Fields As DataColumn() = Cnn.GetDataTable("Select * from " & G.UpdateTableName & " Where 1=0").Columns.Cast(Of DataColumn).ToArray
+                    Dim Fields As DataColumn() = G.UpdateColumns
                     For i As Integer = 0 To G.Rows.Count - 1
                         Dim RowValues As New List(Of Object)
                         For Each C As DataColumn In Fields

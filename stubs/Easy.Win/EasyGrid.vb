@@ -27,6 +27,8 @@ Namespace Easy.Win
         Friend FillMap As String
         ''' <summary>The query a record's rows are read with, its key as @p0; "" for the update table's rows.</summary>
         Friend LoadSQL As String = ""
+        ''' <summary>The update table's columns, which saving writes.</summary>
+        Friend UpdateColumns As DataColumn()
         Private WithEvents View As New DataGridView With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False}
         Private mRow As Integer = -1
         Public ReadOnly Rows As RowCollection
