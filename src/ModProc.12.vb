@@ -30,9 +30,9 @@ Partial Module ModProc
                                 ' barcode twice gives two rows, not one row with quantity 2.
                                 With CType(e.DataWindow, DataWindow).Grid("Bill_SaleOutput_Detail").Rows.Add()
                                     .Item("FBarCode") = rowBM.Item("FBarCode")
-                                    .Item("FMaterielID") = rowBM.Item("FID")
                                     .Item("FColorID") = rowBM.Item("FColorID")
                                     .Item("FSizeID") = rowBM.Item("FSizeID")
+                                    .Item("FMaterielID") = rowBM.Item("FID")
                                     .Item("FNumber") = 1
                                 End With
                             Else : MsgBox("没有对应条码的商品！", MsgBoxStyle.Exclamation, "提示")

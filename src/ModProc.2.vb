@@ -37,8 +37,8 @@ Partial Module ModProc
                             Dim AGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")
                             If GetColorSizeDetail(AGrid, CInt(e.NewValue), CType(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), Integer)) = False Then
                                 e.Editor.Value = 0
-                                ShowPanelMsg(e.DataWindow, AGrid, AGrid.Row)
                             End If
+                            ShowPanelMsg(e.DataWindow, AGrid, AGrid.Row)
                         End If
                     Case "BuyNumber"
                         Dim AGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")

@@ -236,7 +236,7 @@ Partial Module ModProc
                 Select Case e.CommandName
                     Case "cmdReloadAccount" '重读帐存
                         ' Each row's book quantity is read from Materiel_Stock_Check for its
-                        ' materiel, colour and size in the bill's store.
+                        ' materiel, colour and size in the bill's store on the bill's date.
                         Dim iStorageID As Integer = CType(CType(e.DataWindow, DataWindow).BaseItemValue("FStorageID"), Integer)
                         Dim sBillDate As String = Format(CType(e.DataWindow, DataWindow).BaseItemValue("FDate"), "yyyy-MM-dd")
                         Dim mGrid As EasyGrid
@@ -245,7 +245,7 @@ Partial Module ModProc
                         For i = 0 To mGrid.Rows.Count - 1
                             mGrid(i, "FAccountNumber") = Cnn.GetSingleValue("Select FStockNumber from Materiel_Stock_Check Where FMaterielID=" & _
                             mGrid(i, "FMaterielID") & " And FColorID=" & mGrid(i, "FColorID") & " And FSizeID=" & _
-                            mGrid(i, "FSizeID") & " And FStorageID=" & iStorageID)
+                            mGrid(i, "FSizeID") & " And FStorageID=" & iStorageID & " And FDate='" & sBillDate & "'")
                         Next
                         mGrid = Nothing
                         EasyUser.WriteOperateLog("重读帐存。单号：" & CType(e.DataWindow, DataWindow).BaseItemValue("FBillNo"), 0)

@@ -1,7 +1,7 @@
 ''' <summary>Asks the date a transfer is received.</summary>
 Public Class frmGetReceiveDate
     Inherits Form
-    Friend ReadOnly C1DateEdit1 As New DateTimePicker
+    Friend ReadOnly C1DateEdit1 As New DateEdit
 
     Public Sub New()
         Text = "收货日期"
@@ -13,4 +13,18 @@ Public Class frmGetReceiveDate
         AcceptButton = btnOK
         CancelButton = btnCancel
     End Sub
+
+    ''' <summary>A date picker that takes an empty value and then shows today.</summary>
+    Friend Class DateEdit
+        Inherits DateTimePicker
+
+        Public Shadows Property Value As Object
+            Get
+                Return MyBase.Value
+            End Get
+            Set(ByVal value As Object)
+                MyBase.Value = If(IsDate(value), CDate(value), Today)
+            End Set
+        End Property
+    End Class
 End Class

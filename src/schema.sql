@@ -120,6 +120,10 @@ insert into t_TemplateGrid(FTemplateID, FOrder, FGridName, FUpdateTable, FColumn
   union all select T, 1, 'PrintGrid', B || '_Detail', 'FMaterielCode=@DB:Select FCode from Base_Materiel Where FID=[Row.FMaterielID];'
     || 'FColorName=@DB:Select FName from Base_Color Where FID=[Row.FColorID]',
     'Select FMaterielID,FColorID,sum(FNumber) as FNumber from ' || B || '_Detail Where FBillID=@p0 Group By FMaterielID,FColorID Order By FMaterielID,FColorID', 1 from Matrix;
+-- A count's counted quantity is FStockNumber under both names, and its rows carry the product's price.
+update t_TemplateGrid set FColumns = 'FNumber=FStockNumber;' || FColumns
+  || case FGridName when 'DetailSaveGrid' then ';FPrice=@DB:Select FPrice from Base_Materiel Where FID=[Row.FMaterielID]' else '' end
+  where FTemplateID = 'CheckBill' and FGridName in ('DetailSumGrid', 'DetailSaveGrid');
 insert into t_TemplateItem(FTemplateID, FName, FExpression) select T, 'FMoney', 'DetailSumGrid.FMoney' from Matrix
   union all select T, 'FStorageID', 'FStorageOutID' from Matrix where B = 'Bill_StoreMove';
 
@@ -129,13 +133,16 @@ insert into t_TemplateGrid(FTemplateID, FOrder, FGridName, FUpdateTable, FColumn
     || 'FSizeName=@DB:Select FName from Base_Size Where FID=[Row.FSizeID];FMoney=@DB:Select round([Row.FNumber]*[Row.FFixedPrice]'
     || '*coalesce(nullif([Row.FDiscountRate],0),1)*coalesce(nullif([Row.FMemberDiscountRate],0),1)-[Row.FDiscountMoney],2)'),
   ('SaleOutput', 2, 'Bill_SaleOutput_Pay', 'Bill_SaleOutput_Pay', null),
-  ('Mat', 1, 'Base_Color', null, 'FID;FCode;FName'), ('Mat', 2, 'Base_Size', null, 'FID;FCode;FName'),
   ('Mat', 3, 'Product_Color', 'Product_Color', 'FColorCode=@DB:Select FCode from Base_Color Where FID=[Row.FColorID];FColorName=@DB:Select FName from Base_Color Where FID=[Row.FColorID]'),
   ('Mat', 4, 'Product_Size', 'Product_Size', 'FSizeCode=@DB:Select FCode from Base_Size Where FID=[Row.FSizeID];FSizeName=@DB:Select FName from Base_Size Where FID=[Row.FSizeID]'),
   ('Mat', 5, 'Product_Detail', 'Product_Detail', 'FColorCode=@DB:Select FCode from Base_Color Where FID=[Row.FColorID];FColorName=@DB:Select FName from Base_Color Where FID=[Row.FColorID];'
     || 'FSizeCode=@DB:Select FCode from Base_Size Where FID=[Row.FSizeID];FSizeName=@DB:Select FName from Base_Size Where FID=[Row.FSizeID];'
     || 'FSizeName2=@DB:Select FName2 from Base_Size Where FID=[Row.FSizeID];'
     || 'FStockNumber=@DB:Select sum(FStockNumber) from Materiel_Stock Where FMaterielID=[Row.FID] And FColorID=[Row.FColorID] And FSizeID=[Row.FSizeID]');
+-- An opened product lists the colours and sizes it has not yet.
+insert into t_TemplateGrid(FTemplateID, FOrder, FGridName, FColumns, FLoadSQL) values
+  ('Mat', 1, 'Base_Color', 'FID;FCode;FName', 'Select FID,FCode,FName from Base_Color Where FID Not In (Select FColorID from Product_Color Where FID=@p0) Order By FCode'),
+  ('Mat', 2, 'Base_Size', 'FID;FCode;FName', 'Select FID,FCode,FName from Base_Size Where FID Not In (Select FSizeID from Product_Size Where FID=@p0) Order By FCode');
 insert into t_TemplateGrid(FTemplateID, FOrder, FGridName, FUpdateTable, FColumns, FFillMap) values
   ('StockPay', 1, 'Bill_StockPay_Detail', 'Bill_StockPay_Detail', null, 'FBillID=FStockInputBillID;FStockMoney=FInputMoney'),
   ('SaleGather', 1, 'Bill_SaleGather_Detail', 'Bill_SaleGather_Detail', null, 'FBillID=FSaleOutBillID');
@@ -150,8 +157,8 @@ insert into t_TemplateItem(FTemplateID, FName, FKind, FSource, FExpression) valu
   ('SaleOutput', 'SizeName', null, null, null), ('SaleOutput', 'StockNumber', null, null, null),
   ('SaleOutput', 'FMemberLessMoney', null, null, '@DB:Select FLessMoney from Base_Member Where FID=[FMemberID]'),
   ('SaleOutput', 'FMoney', null, null, '@DB:Select round([Bill_SaleOutput_Detail.FMoney]*coalesce(nullif([FDiscountRate],0),1)-[FDiscountMoney],2)'),
-  ('StockPay', 'FLessAbleMoney', null, null, null), ('StockPay', 'FTotalMoney', null, null, 'FMoney+FLessAbleMoney'),
-  ('SaleGather', 'FLessAbleMoney', null, null, null), ('SaleGather', 'FTotalMoney', null, null, 'FMoney+FLessAbleMoney'),
+  ('StockPay', 'FLessAbleMoney', null, null, null), ('StockPay', 'FTotalMoney', null, null, 'FMoney+FLessAbleMoney'), ('StockPay', 'FType', 'Combo', '1:付款;2:退款', null),
+  ('SaleGather', 'FLessAbleMoney', null, null, null), ('SaleGather', 'FTotalMoney', null, null, 'FMoney+FLessAbleMoney'), ('SaleGather', 'FType', 'Combo', '1:收款;2:退款', null),
   ('Mat', 'FParentID', 'Combo', 'Select FID,FName from Base_Materiel', null),
   ('Mat', 'FZXBZ1', 'Check', null, null), ('Mat', 'FZXBZ2', 'Check', null, null), ('Mat', 'FZXBZ3', 'Check', null, null),
   ('ProdLabel', 'FBarCode', 'BarCode', null, null), ('ProdLabel', 'FBarCode', null, null, null),

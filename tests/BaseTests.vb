@@ -64,7 +64,7 @@ Public Class BaseTests
         Assert.Equal({"红", "蓝", "38码", "39码"}, Column(Editor, "Base_Color", "FName").Concat(Column(Editor, "Base_Size", "FName")))
         Editor = EasyBase.OpenEditor("Mat", 1)
         Editor.AddNew(True)
-        AssertValues({0, 0, 2, 0}, {Column(Editor, "Base_Color", "FName").Length, Column(Editor, "Base_Size", "FName").Length, Column(Editor, "Product_Detail", "FBarCode").Length, Editor.ItemValue("FID")})
+        AssertValues({"蓝", 0, 2, 0}, {String.Join(",", Column(Editor, "Base_Color", "FName")), Column(Editor, "Base_Size", "FName").Length, Column(Editor, "Product_Detail", "FBarCode").Length, Editor.ItemValue("FID")})
     End Sub
 
     <Fact>

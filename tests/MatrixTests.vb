@@ -111,7 +111,7 @@ Public Class MatrixTests
                    End Sub)
             Events.RaiseCommandClick(Bill, "cmdSelOrderDetail")
             Dim Sum As EasyGrid = Bill.Grid("DetailSumGrid")
-            AssertValues({1, 1}, {Offered, Sum.Rows.Count})
+            AssertValues({1, 1, If(Bill.TemplateID = "StockInput", 2, 1)}, {Offered, Sum.Rows.Count, Bill.Grid("DynInputGrid").Rows.Count})
             AssertValues(If(Bill.TemplateID = "StockInput", {1, 10, 50}, {2, 4, 90}), {Sum(0, "FMaterielID"), Sum(0, "FNumber"), Sum(0, "FPrice")})
         Next
     End Sub

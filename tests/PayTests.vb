@@ -15,7 +15,7 @@ Public Class PayTests
     ''' <summary>A payment to provider 1 of type 1 with its open bills listed, or a collection from client 2.</summary>
     Private Shared Function Listed(ByVal Template As String, Optional ByVal Who As Integer = 0, Optional ByVal Type As Integer = 1) As Easy.Win.EasyBill.BillDataWindow
         Dim Bill As Easy.Win.EasyBill.BillDataWindow = NewBill(Template)
-        Events.RaiseBaseItemValueChanged(Bill, "FType", Type)
+        If Type <> 1 Then Events.RaiseBaseItemValueChanged(Bill, "FType", Type)
         Events.RaiseBaseItemValueChanged(Bill, If(Template = "StockPay", "FProviderID", "FClientID"), If(Who > 0, Who, If(Template = "StockPay", 1, 2)))
         Return Bill
     End Function
@@ -108,8 +108,11 @@ Public Class PayTests
     <Fact>
     Public Sub ApportionCommandsAreOffWhileBrowsing()
         For Each Template As String In {"StockPay", "SaleGather"}
-            Dim Bill As Easy.Win.EasyBill.BillDataWindow = NewBill(Template)
+            Dim Bill As Easy.Win.EasyBill.BillDataWindow = EasyBill.OpenBill(Template).DataWindow
             Dim States = Function() {"cmdRetrive", "cmdSetAll", "cmdAutoApportion"}.Select(Function(C) Bill.Commands(C).Enabled)
+            AssertValues({False, False, False}, States())
+            Events.RaiseCommandClick(Bill, "cmdRetrive")
+            Bill.AddNew()
             AssertValues({True, True, True}, States())
             Assert.True(Bill.Save())
             AssertValues({False, False, False}, States())

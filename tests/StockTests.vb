@@ -11,7 +11,7 @@ Public Class StockTests
             insert into Base_Color values (1,'01','红'),(2,'02','蓝'); insert into Base_Size values (1,'38','38码');
             insert into Product_Color values (1,1),(1,2),(2,1); insert into Product_Size values (1,1),(2,1);
             insert into Materiel_Stock(FStorageID,FMaterielID,FColorID,FSizeID,FStockNumber) values (1,1,1,1,5);
-            insert into Materiel_Stock_Check values (1,current_date,1,1,1,5),(1,current_date,1,2,1,3),(1,current_date,2,1,1,4),(1,current_date-1,3,1,1,9);
+            insert into Materiel_Stock_Check values (1,current_date-1,1,1,1,7),(1,current_date,1,1,1,5),(1,current_date,1,2,1,3),(1,current_date,2,1,1,4),(1,current_date-1,3,1,1,9);
             insert into Bill_StorageCheckInput_Base(FBillID,FStorageID,FDate,FCheck1) values (1,1,current_date,1),(2,1,current_date,0),(3,1,current_date-1,1);
             insert into Bill_StorageCheckInput_DetailSum(FBillID,FMaterielID,FNumber) values (1,1,3),(1,3,2),(2,1,100),(3,1,100);
             insert into Bill_StorageCheckInput_Detail(FBillID,FMaterielID,FColorID,FSizeID,FNumber) values (1,1,1,1,2),(1,1,2,1,1),(1,3,1,1,2),(2,1,1,1,100);")
@@ -78,7 +78,7 @@ Public Class StockTests
         Dim Bill As Easy.Win.EasyBill.BillDataWindow = NewBill("MoveInInform")
         Bill.BaseItemValue("FStorageOutID") = 1
         Bill.BaseItemValue("FStorageInID") = 2
-        Bill.BaseItemValue("FReceiveDate") = #12/20/2026#
+        Bill.BaseItemValue("FReceiveDate") = Nothing
         Assert.True(Bill.Save())
         Dim Shown As Date
         Answer(Sub(F)
@@ -86,7 +86,7 @@ Public Class StockTests
                    F.DialogResult = DialogResult.Cancel
                End Sub)
         Assert.False(Bill.Check(3))
-        Assert.Equal(#12/20/2026#, Shown)
+        Assert.Equal(Today, Shown)
         Answer(Sub(F)
                    CType(F, frmGetReceiveDate).C1DateEdit1.Value = #12/25/2026#
                    F.DialogResult = DialogResult.OK
@@ -114,23 +114,26 @@ Public Class StockTests
             Dim Sum As EasyGrid = Bill.Grid("DetailSumGrid")
             Dim Detail As EasyGrid = Bill.Grid("DetailSaveGrid")
             Assert.Equal({"1/3", "2/0", "3/2"}, Cells(Sum, "FMaterielID", "FStockNumber"))
-            Assert.Equal({"1/1/2/50/K1", "1/2/1/50/K1", "3/1/2/0/" & Sum(2, "FRowKey")}, Cells(Detail, "FMaterielID", "FColorID", "FStockNumber", "FPrice", "FRowKey"))
+            Assert.Equal({"1/1/2/50/K1", "1/2/1/50/K1", "3/1/2/20/" & Sum(2, "FRowKey")}, Cells(Detail, "FMaterielID", "FColorID", "FStockNumber", "FPrice", "FRowKey"))
+            Dim Matrix As EasyGrid = Bill.Grid("DynInputGrid")
+            AssertValues({3, 2}, {Sum(Sum.Row, "FMaterielID"), Matrix(Matrix.FindRow(1, 0, "FColorID"), "FSize_1")})
         Next
     End Sub
 
     <Fact>
     Public Sub UncountedStockIsOfferedAtApproval()
-        Dim Bill As Easy.Win.EasyBill.BillDataWindow = CountBill({({1, 50})}, {1, 1, 5, 5})
+        Cnn.Execute("insert into Base_Materiel(FID,FCode,FName,FPrice) values (11,'K110','外套',10); insert into Materiel_Stock_Check values (1,current_date,11,2,1,6)")
+        Dim Bill As Easy.Win.EasyBill.BillDataWindow = CountBill({({1, 50})}, {1, 1, 5, 5}, {1, 12, 0, 0})
         Answer(Cancel)
         Assert.False(Bill.Check())
         Answer(No)
         Assert.True(Bill.Check())
-        Assert.Equal(1, Bill.Grid("DetailSaveGrid").Rows.Count)
+        Assert.Equal(2, Bill.Grid("DetailSaveGrid").Rows.Count)
         Assert.True(Bill.UnCheck())
         Answer(Yes)
         Assert.True(Bill.Check())
-        Assert.Equal({"1/1/5/5/0", "1/2/3/0/-3", "2/1/4/0/-4"}, Rows("Select FMaterielID,FColorID,FAccountNumber,FStockNumber,FMarginNumber from Bill_StorageCheck_Detail Order By FMaterielID,FColorID"))
-        Assert.Equal({"1/0/0", "2/4/-120"}, Rows("Select FMaterielID,FAccountNumber,FMarginMoney from Bill_StorageCheck_DetailSum Order By FMaterielID"))
+        Assert.Equal({"1/1/5/5/0", "1/2/3/0/-3", "1/12/0/0/0", "2/1/4/0/-4", "11/2/6/0/-6"}, Rows("Select FMaterielID,FColorID,FAccountNumber,FStockNumber,FMarginNumber from Bill_StorageCheck_Detail Order By FMaterielID,FColorID"))
+        Assert.Equal({"1/0/0", "2/4/-120", "11/6/-60"}, Rows("Select FMaterielID,FAccountNumber,FMarginMoney from Bill_StorageCheck_DetailSum Order By FMaterielID"))
     End Sub
 
     <Fact>
@@ -151,24 +154,25 @@ Public Class StockTests
         Assert.True(Bill.Check())
         Dim Loss As Object() = Cnn.GetSingleRow("Select FBillID,FBillNo,FCheckBillID from Bill_Loss_Base").ItemArray
         AssertValues({Bill.BaseItemValue("FLossBillID"), Bill.CurBillID}, {Loss(0), Loss(2)})
-        Assert.Equal({"1/1/-3/10/-30"}, Rows("Select FMaterielID,FColorID,FNumber,FPrice,FMoney from Bill_Loss_Detail"))
+        Assert.Equal({"1/1/-3/50/-150"}, Rows("Select FMaterielID,FColorID,FNumber,FPrice,FMoney from Bill_Loss_Detail"))
         Assert.True(Bill.UnCheck())
-        Cnn.Execute("Update Bill_StorageCheck_Detail set FStockNumber=4 Where FColorID=2")
-        Bill.RefreshData()
+        Bill.Edit()
+        Dim Matrix As EasyGrid = Bill.Grid("DynInputGrid")
+        Events.RaiseGridItemChanged(Bill, Matrix, Matrix.FindRow(2, 0, "FColorID"), "FSize_1", 4)
+        Assert.True(Bill.Save())
         Answer(No)
         Assert.True(Bill.Check())
         AssertValues({Loss(0), Loss(1)}, Cnn.GetSingleRow("Select FBillID,FBillNo from Bill_Loss_Base").ItemArray)
-        Assert.Equal({"1/1/-3/10/-30", "1/2/1/10/10"}, Rows("Select FMaterielID,FColorID,FNumber,FPrice,FMoney from Bill_Loss_Detail Order By FColorID"))
+        Assert.Equal({"1/1/-3/50/-150", "1/2/1/50/50"}, Rows("Select FMaterielID,FColorID,FNumber,FPrice,FMoney from Bill_Loss_Detail Order By FColorID"))
     End Sub
 
     <Fact>
     Public Sub StockShortageAtApprovalFollowsThePublicSettings()
-        For Each Setting In {("", "", Array.Empty(Of Action(Of Form))(), True), ("1", "1", {No}, False), ("1", "1", {Yes}, True), ("0", "", {OK}, False)}
+        For Each Setting In {("", "", Array.Empty(Of Action(Of Form))(), True, "BatchSaleOut"), ("1", "1", {No}, False, "BatchSaleOut"), ("1", "1", {Yes}, True, "BatchSaleOut"), ("0", "", {OK}, False, "SaleOutput")}
             Cnn.Execute("Delete from t_PublicValue")
             If Setting.Item1 <> "" Then EasyUser.SavePublicValue("Allow负库存", Setting.Item1)
             If Setting.Item2 <> "" Then EasyUser.SavePublicValue("PromptFor负库存", Setting.Item2)
-            Dim Bill As Easy.Win.EasyBill.BillDataWindow = NewBill("BatchSaleOut")
-            Bill.BaseItemValue("FStorageID") = 1
+            Dim Bill As Easy.Win.EasyBill.BillDataWindow = NewBill(Setting.Item5)
             Dim Detail As EasyGrid.RowCollection.Row = Bill.Grid("DetailSaveGrid").Rows.Add()
             For Each Pair In {("FMaterielID", 1), ("FColorID", 1), ("FSizeID", 1), ("FNumber", 6)}
                 Detail(Pair.Item1) = Pair.Item2

@@ -48,7 +48,9 @@ Public Class TillTests
                                           List.Rows(0).Selected = True
                                           F.DialogResult = DialogResult.OK
                                       End Sub
+        Dim Stock As Object = Nothing
         Answer(Pick, Sub(F)
+                         Stock = CType(F, frmGetColorSizeDetail).EasyGrid1(0, "FStockNumber")
                          CType(F, frmGetColorSizeDetail).EasyGrid1(1, "FNumber") = 2
                          F.DialogResult = DialogResult.OK
                      End Sub)
@@ -59,17 +61,23 @@ Public Class TillTests
                      End Sub)
         Events.RaiseBaseItemKeyDown(Bill, "BarCode", Keys.F2)
         Dim Grid As EasyGrid = Bill.Grid("Bill_SaleOutput_Detail")
-        AssertValues({2, 2, 1, 1}, {Grid(0, "FColorID"), Grid(0, "FNumber"), Grid(1, "FColorID"), Grid(1, "FNumber")})
+        AssertValues({5, 2, 2, 1, 1}, {Stock, Grid(0, "FColorID"), Grid(0, "FNumber"), Grid(1, "FColorID"), Grid(1, "FNumber")})
         AssertValues({"A100", "夹克", "红", "38码", 5D, 1}, {"ProductCode", "ProductName", "ColorName", "SizeName", "StockNumber", "BuyNumber"}.Select(Function(N) Bill.BaseItemValue(N)))
     End Sub
 
     <Fact>
-    Public Sub ProductWithNothingTakenGoesBackToNought()
+    Public Sub ProductTypedInGoesBackToNoughtWhenNothingIsTakenElseIsShown()
         Dim Bill As EasyBill.BillDataWindow = NewBill("SaleOutput")
         Answer(Cancel)
         Events.RaiseBaseItemValueChanged(Bill, "FProductID", 2)
         AssertValues({0}, {Bill.BaseItemValue("FProductID")})
         Assert.Equal(0, Bill.Grid("Bill_SaleOutput_Detail").Rows.Count)
+        Answer(Sub(F)
+                   CType(F, frmGetColorSizeDetail).EasyGrid1(0, "FNumber") = 1
+                   F.DialogResult = DialogResult.OK
+               End Sub)
+        Events.RaiseBaseItemValueChanged(Bill, "FProductID", 2)
+        Assert.Equal("B200", Bill.BaseItemValue("ProductCode"))
     End Sub
 
     <Fact>
@@ -188,7 +196,8 @@ Public Class TillTests
             Grid(Grid.Row, "FSizeID") = Product
             Events.RaiseGridItemChanged(Bill, Grid, Grid.Row, "FMaterielID", Product)
         Next
-        AssertValues({90, 120, 0.8, 0.8}, {Grid(0, "FFixedPrice"), Grid(1, "FFixedPrice"), Grid(0, "FMemberDiscountRate"), Grid(1, "FMemberDiscountRate")})
+        Scan(Bill, "A1000138")
+        AssertValues({90, 120, 0.8, 0.8, 0.8}, {Grid(0, "FFixedPrice"), Grid(1, "FFixedPrice"), Grid(0, "FMemberDiscountRate"), Grid(1, "FMemberDiscountRate"), Grid(2, "FMemberDiscountRate")})
     End Sub
 
     <Fact>
@@ -256,18 +265,19 @@ Public Class TillTests
 
     <Fact>
     Public Sub DaySettlementShowsTheDaysTakings()
-        For Each Paid As Decimal In {120, 90}
+        For Each Paid As Decimal In {150, 90}
             Dim Bill As EasyBill.BillDataWindow = NewBill("SaleOutput")
-            Scan(Bill, If(Paid = 120, "B2000139", "A1000138"))
-            Settle(Bill, If(Paid = 120, 1, 2), Paid, OK)
+            Scan(Bill, If(Paid = 150, "B2000139", "A1000138"))
+            Settle(Bill, If(Paid = 150, 1, 2), Paid, If(Paid = 150, {Yes, OK}, {OK}))
         Next
         Dim Takings As String = Nothing
         Answer(Sub(F)
-                   Takings = CType(F, frmShift).Label1.Text & " " & CType(F, frmShift).EasyGrid1.Rows.Count
+                   Dim Grid As EasyGrid = CType(F, frmShift).EasyGrid1
+                   Takings = CType(F, frmShift).Label1.Text & " " & Grid(0, "FPayType") & ":" & Grid(0, "FMoney") & " " & Grid(1, "FPayType") & ":" & Grid(1, "FMoney")
                    F.DialogResult = DialogResult.OK
                End Sub)
         Events.RaiseCommandClick(NewBill("SaleOutput"), "cmdDaySettle")
-        Assert.Equal("合计：" & Cnn.GetSingleValue("Select sum(FMoney) from Bill_SaleOutput_Pay").ToString & " 2", Takings)
+        Assert.Equal("合计：210.00 1:120.00 2:90.00", Takings)
     End Sub
 
     <Fact>

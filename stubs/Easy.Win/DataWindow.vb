@@ -158,11 +158,12 @@ Namespace Easy.Win.EasyBill
             Return Editor(Of EasyCheckBox)(Name)
         End Function
 
-        ''' <summary>A grid by its name or update table, by index, or the first.</summary>
+        ''' <summary>A grid by its name or update table, by index, or the first; "DetailSaveGrid" is also the grid saving to a _Detail table.</summary>
         Public ReadOnly Property Grid(Optional ByVal Key As Object = Nothing) As EasyGrid
             Get
                 If Key Is Nothing Then Return Grids.FirstOrDefault
-                If TypeOf Key Is String Then Return Grids.Find(Function(G) String.Equals(G.Name, Key, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(G.UpdateTableName, Key, StringComparison.OrdinalIgnoreCase))
+                If TypeOf Key Is String Then Return If(Grids.Find(Function(G) String.Equals(G.Name, Key, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(G.UpdateTableName, Key, StringComparison.OrdinalIgnoreCase)),
+                    If(String.Equals(Key, "DetailSaveGrid", StringComparison.OrdinalIgnoreCase), Grids.Find(Function(G) G.UpdateTableName.EndsWith("_Detail", StringComparison.OrdinalIgnoreCase)), Nothing))
                 Return If(CInt(Key) < Grids.Count, Grids(CInt(Key)), Nothing)
             End Get
         End Property
@@ -187,7 +188,10 @@ Namespace Easy.Win.EasyBill
             If BillEvents IsNot Nothing Then BillEvents.DoSetCommandState(Me, Args(New SetCommandStateEventArgs With {.Commands = Commands, .OperateMode = Mode}))
         End Sub
 
-        ''' <summary>Starts a new record: dates are today, the maker and store the login's, numbers 0.</summary>
+        ''' <summary>
+        ''' Starts a new record: dates are today, the maker and store the login's, the storage the
+        ''' store's first, numbers 0, and an item with a fixed list "1:付款;2:退款" its first entry.
+        ''' </summary>
         Public Sub AddNew()
             Dim User As UserManager = UserManager.Current
             For Each E As EasyEditor In Items
@@ -197,11 +201,13 @@ Namespace Easy.Win.EasyBill
                 Select Case E.Name.ToUpper
                     Case "FMAKER" : E.Value = User.GetLoginUserRealName()
                     Case "FSTOREID" : E.Value = User.LoginStoreID
+                    Case "FSTORAGEID" : E.Value = If(EasyDB.Main.GetSingleValue("Select min(FID) from Base_Storage Where FParentID=@p0", User.LoginStoreID), 0)
                     Case "FBILLTYPE" : E.Value = TemplateID
                     Case "FPERIOD" : E.Value = "000000"
                     Case Else
                         If IsNumericType(E.ColumnType) Then E.Value = 0
                         If E.ColumnType Is GetType(Date) Then E.Value = User.GetServerDate()
+                        If TypeOf E Is EasyComboBox AndAlso CType(E, EasyComboBox).SourceString Like "#*:*" Then E.Value = CInt(Val(CType(E, EasyComboBox).SourceString))
                 End Select
             Next
             For Each G As EasyGrid In Grids
@@ -384,7 +390,7 @@ Namespace Easy.Win.EasyBill
         End Sub
     End Class
 
-    ''' <summary>The form a bill's window opens in; it raises Load.</summary>
+    ''' <summary>The form a bill's window opens in; it raises Load, then the command state of the opening mode.</summary>
     Public Class BillManagerForm
         Inherits Form
         Public ReadOnly DataWindow As BillDataWindow
@@ -399,6 +405,7 @@ Namespace Easy.Win.EasyBill
         Protected Overrides Sub OnLoad(ByVal e As EventArgs)
             MyBase.OnLoad(e)
             DataWindow.BillEvents.DoLoad(Me, DataWindow.Args(New LoadEventArgs))
+            DataWindow.SetMode(DataWindow.OperateMode)
         End Sub
     End Class
 End Namespace

@@ -26,10 +26,12 @@ Namespace Easy.Win.EasyBill
             Return Form.DataWindow.Commands
         End Function
 
-        ''' <summary>Adds the rows of Data to the grid by column name, renamed by the grid's fill map.</summary>
+        ''' <summary>Adds the rows of Data to the grid by column name, renamed by the grid's fill map; a new current row raises the row change.</summary>
         Public Sub FillGrid(ByVal Grid As EasyGrid, ByVal Data As DataTable, Optional ByVal FieldMap As String = Nothing, Optional ByVal Append As Boolean = True, Optional ByVal Reserved1 As Boolean = False, Optional ByVal Reserved2 As Boolean = False, Optional ByVal AddColumns As Boolean = True)
+            Dim OldRow As Integer = If(Append, Grid.Row, -1)
             If Not Append Then Grid.Reset()
             Grid.LoadRows(Data, If(FieldMap, Grid.FillMap), AddColumns)
+            If Grid.Row <> OldRow AndAlso Grid.Owner IsNot Nothing Then Grid.Owner.MoveRow(Grid, Grid.Row, OldRow)
         End Sub
 
         ''' <summary>The chosen rows of a custom data source (t_CustomData) under a filter.</summary>
@@ -208,8 +210,9 @@ Namespace Easy.Win.EasyBill
             RaiseEvent KeyUp(Window, Window.Args(New KeyEventArgs With {.KeyCode = Key}))
         End Sub
 
-        ''' <summary>A command clicked; unless a handler undoes it, a row command acts on the active grid.</summary>
+        ''' <summary>A command clicked, unless it is off; unless a handler undoes it, a row command acts on the active grid.</summary>
         Public Sub RaiseCommandClick(ByVal Window As DataWindow, ByVal CommandName As String)
+            If Not Window.Commands(CommandName).Enabled Then Exit Sub
             Dim e As CommandClickEventArgs = Window.Args(New CommandClickEventArgs With {.CommandName = CommandName})
             RaiseEvent CommandClick(Window, e)
             If e.UnDoDefault Then Exit Sub

@@ -114,7 +114,10 @@ Namespace Easy.Win
             Return If(IsNumericType(DataRow.Table.Columns(Field).DataType), CObj(0), Nothing)
         End Function
 
+        ''' <summary>A column whose expression is another column's name is that column under a second name.</summary>
         Friend Sub SetValue(ByVal Row As Integer, ByVal Field As String, ByVal Value As Object)
+            Dim C As Column = Cols.Find(Field)
+            If C IsNot Nothing AndAlso Table.Columns.Contains(C.Expression) Then Field = C.Expression
             Table.Rows(Row)(Field) = ToColumn(Value, Table.Columns(Field).DataType)
         End Sub
 
