@@ -283,9 +283,9 @@ Partial Module ModProc
                         tmpGrid.Rows.EndDelete()
                         tmpGrid.Redraw = True
                         tmpGrid = Nothing
-                        ' DynInputGrid is reset only when the summary grid reports no rows.
-                        If e.Grid.Rows.Count = 0 Then
-                            CType(e.DataWindow, DataWindow).Grid("DynInputGrid").Reset()
+                        ' DynInputGrid is reset only when the row being deleted is the summary grid's last.
+                        If e.Grid.Rows.Count <= 1 Then
+                            CType(e.DataWindow, DataWindow).Grid("DynInputGrid")?.Reset()
                         End If
                 End Select
             Case Else

@@ -33,16 +33,12 @@ Partial Module ModProc
                         sSql = "Insert into Bill_StockPay_Base" & _
                                "(FBillID,FBillNo,FBillType,FDate,FStoreID,FProviderID,FAccountID,FMoney,FMaker," & _
                                "FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FComment,FStockBillID)" & _
-                               "Values(" & FPayBillID & ",'" & FBillNo & "','StockPay','" & _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate") & _
-                               "'," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID") & _
-                               "," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FProviderID") & _
-                               "," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FAccountID") & _
-                               "," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurPayMoney") & _
-                               ",'" & EasyUser.GetLoginUserRealName & "','" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate") & _
-                               "',0,0,'" & EasyUser.GetLoginUserRealName & "','" & Format(EasyUser.GetServerDate, "yyyy-MM-dd") & "','由加工入库单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & _
-                               "自动生成的付款单，不能对它修改或删除！'," & e.BillID & ")"
-                        Cnn.Execute(sSql)
+                               "Values(@p0,@p1,'StockPay',@p2,@p3,@p4,@p5,@p6,@p7,@p8,0,0,@p7,@p9,@p10,@p11)"
+                        Cnn.Execute(sSql, FPayBillID, FBillNo, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate"), _
+                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FProviderID"), _
+                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FAccountID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurPayMoney"), _
+                               EasyUser.GetLoginUserRealName, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
+                               "由加工入库单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & "自动生成的付款单，不能对它修改或删除！", e.BillID)
 
                         sSql = "Insert into Bill_StockPay_Detail" & _
                                "(FBillID,FOrder,FStockInputBillID,FInputMoney,FPayMoney,FLessMoney,FMoney)" & _
@@ -90,16 +86,12 @@ Partial Module ModProc
                         sSql = "Insert into Bill_SaleGather_Base" & _
                                "(FBillID,FBillNo,FBillType,FDate,FStoreID,FClientID,FAccountID,FMoney,FMaker," & _
                                "FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FComment,FSaleBillID)" & _
-                               "Values(" & FGatherBillID & ",'" & FBillNo & "','SaleGather','" & _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate") & _
-                               "'," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID") & _
-                               "," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FClientID") & _
-                               "," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FAccountID") & _
-                               "," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurGatherMoney") & _
-                               ",'" & EasyUser.GetLoginUserRealName & "','" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate") & _
-                               "',0,0,'" & EasyUser.GetLoginUserRealName & "','" & Format(EasyUser.GetServerDate, "yyyy-MM-dd") & "','由销售出库单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & _
-                               "自动生成的收款单，不能对它修改或删除！'," & e.BillID & ")"
-                        Cnn.Execute(sSql)
+                               "Values(@p0,@p1,'SaleGather',@p2,@p3,@p4,@p5,@p6,@p7,@p8,0,0,@p7,@p9,@p10,@p11)"
+                        Cnn.Execute(sSql, FGatherBillID, FBillNo, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate"), _
+                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FClientID"), _
+                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FAccountID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurGatherMoney"), _
+                               EasyUser.GetLoginUserRealName, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
+                               "由销售出库单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & "自动生成的收款单，不能对它修改或删除！", e.BillID)
 
                         sSql = "Insert into Bill_SaleGather_Detail" & _
                                "(FBillID,FOrder,FSaleOutBillID,FSaleMoney,FGatherMoney,FLessMoney,FMoney)" & _
@@ -148,14 +140,11 @@ Partial Module ModProc
                     sSql = "Insert into Bill_Loss_Base" & _
                            "(FBillID,FBillNo,FBillType,FDate,FStoreID,FStorageID,FMaker," & _
                            "FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FRemark,FCheckBillID)" & _
-                           "Values(" & FLossBillID & ",'" & FBillNo & "','LossBill','" & _
-                           CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate") & "'," & _
-                           CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID") & "," & _
-                           CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID") & _
-                           ",'" & EasyUser.GetLoginUserRealName & "','" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate") & _
-                           "',0,0,'" & EasyUser.GetLoginUserRealName & "','" & Format(EasyUser.GetServerDate, "yyyy-MM-dd") & "','由盘点单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & _
-                           "自动生成的损溢单，不能对它修改或删除！'," & e.BillID & ")"
-                    Cnn.Execute(sSql)
+                           "Values(@p0,@p1,'LossBill',@p2,@p3,@p4,@p5,@p6,0,0,@p5,@p7,@p8,@p9)"
+                    Cnn.Execute(sSql, FLossBillID, FBillNo, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate"), _
+                           CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), _
+                           EasyUser.GetLoginUserRealName, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
+                           "由盘点单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & "自动生成的损溢单，不能对它修改或删除！", e.BillID)
 
                     Grid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_StorageCheck_Detail")
                     For i = 0 To Grid.Rows.Count - 1
@@ -190,6 +179,7 @@ Partial Module ModProc
                 If EasyUser.CheckIsAdministrator(0, True) = True Then
                     Dim frmInit As New frmSysInitialize
                     frmInit.ShowDialog()
+                    frmInit.Dispose()
                     frmInit = Nothing
                 End If
             Case "MatInitMgr"
@@ -221,6 +211,7 @@ Partial Module ModProc
                 If EasyUser.CheckEnabledBillCommand("CheckBill", "cmdNew", False, Nothing, 0) = True Then
                     Dim frmPointStock As New frmSavePointStock
                     frmPointStock.ShowDialog()
+                    frmPointStock.Dispose()
                     frmPointStock = Nothing
                 Else
                     MsgBox("对不起，您没有盘点单的录入权限，所以不能下发库存数据！", MsgBoxStyle.Exclamation, "提示")

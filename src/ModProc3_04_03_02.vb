@@ -38,6 +38,8 @@ Partial Module ModProc
     End Sub
 
     Private Sub ShowDynSizeGridData(ByVal StorageID As Integer, ByVal MaterielID As Integer, ByVal RowKey As String, ByVal DynGrid As Easy.Win.EasyGrid, ByVal DetailSaveGrid As Easy.Win.EasyGrid, Optional ByVal ShowStockType As Int16 = 0)
+        ' Templates whose layout has no DynInputGrid pass Nothing: there is no grid to rebuild.
+        If DynGrid Is Nothing Then Exit Sub
         ' Redraw is switched off for the rebuild, so every exit path must switch it back on.
         DynGrid.Redraw = False
         DynGrid.Reset()

@@ -63,6 +63,16 @@ Public Class MatrixTests
         AssertValues({2, 6}, {Matrix.Rows.Count, Matrix(1, "FSize_1")})
         Assert.True(Bill.Save())
         AssertValues({2, 6}, {Matrix.Rows.Count, Matrix(1, "FSize_1")})
+        ' A layout without the matrix: rows are added and changed with nothing to rebuild.
+        Cnn.Execute("Delete from t_TemplateGrid Where FTemplateID='CheckInput' And FGridName='DynInputGrid'")
+        Bill = NewBill("CheckInput")
+        Dim Sum As EasyGrid = Bill.Grid("DetailSumGrid")
+        For Each Product As Integer In {1, 2}
+            Events.RaiseCommandClick(Bill, "cmdAddRow")
+            Events.RaiseGridItemChanged(Bill, Sum, Sum.Row, "FMaterielID", Product)
+        Next
+        Events.RaiseGridAfterRowColChange(Bill, Sum, 0)
+        AssertValues({2, 0}, {Sum.Rows.Count, Sum.Row})
     End Sub
 
     <Fact>
@@ -123,6 +133,7 @@ Public Class MatrixTests
             Bill.BaseItemValue(Kind(1)) = 1
             Bill.BaseItemValue("FAccountID") = 1
             Bill.BaseItemValue(Kind(2)) = 100
+            Bill.BaseItemValue("FBillNo") = "NO'1"
             Enter(Bill, 1, {1, 1, 4})
             Assert.True(Bill.Save() AndAlso Bill.Check())
             Dim Paid As Object() = Cnn.GetSingleRow("Select FBillID,FBillNo,FMoney," & Kind(5) & " from " & Kind(4)).ItemArray

@@ -17,10 +17,10 @@ Public Class StockTests
             insert into Bill_StorageCheckInput_Detail(FBillID,FMaterielID,FColorID,FSizeID,FNumber) values (1,1,1,1,2),(1,1,2,1,1),(1,3,1,1,2),(2,1,1,1,100);")
     End Sub
 
-    ''' <summary>A count of storage 1 for today, saved with summary rows {product, price} and their detail rows {product, colour, book, counted}.</summary>
+    ''' <summary>A count of storage 1 for today, numbered with a quote, saved with summary rows {product, price} and their detail rows {product, colour, book, counted}.</summary>
     Private Shared Function CountBill(ByVal Summary As Integer()(), ByVal ParamArray Detail As Integer()()) As Easy.Win.EasyBill.BillDataWindow
         Dim ID As Integer = EasyUser.GetDBKey("Bill_StorageCheck_Base", "FBillID")
-        Cnn.Execute("Insert into Bill_StorageCheck_Base(FBillID,FBillNo,FDate,FMakeDate,FStoreID,FStorageID,FLossBillID,FPeriod,FCheck1)Values(@p0,@p1,current_date,current_date,1,1,0,'000000',0)", ID, "PD" & ID)
+        Cnn.Execute("Insert into Bill_StorageCheck_Base(FBillID,FBillNo,FDate,FMakeDate,FStoreID,FStorageID,FLossBillID,FPeriod,FCheck1)Values(@p0,@p1,current_date,current_date,1,1,0,'000000',0)", ID, "PD'" & ID)
         For Each Row As Integer() In Summary
             Cnn.Execute("Insert into Bill_StorageCheck_DetailSum(FBillID,FOrder,FRowKey,FMaterielID,FPrice)Values(@p0,@p1,@p2,@p1,@p3)", ID, Row(0), "K" & Row(0), Row(1))
         Next
