@@ -66,11 +66,9 @@ Public Class MatrixTests
         ' A layout without the matrix: rows are added and changed with nothing to rebuild.
         Cnn.Execute("Delete from t_TemplateGrid Where FTemplateID='CheckInput' And FGridName='DynInputGrid'")
         Bill = NewBill("CheckInput")
+        Enter(Bill, 1)
+        Enter(Bill, 2)
         Dim Sum As EasyGrid = Bill.Grid("DetailSumGrid")
-        For Each Product As Integer In {1, 2}
-            Events.RaiseCommandClick(Bill, "cmdAddRow")
-            Events.RaiseGridItemChanged(Bill, Sum, Sum.Row, "FMaterielID", Product)
-        Next
         Events.RaiseGridAfterRowColChange(Bill, Sum, 0)
         AssertValues({2, 0}, {Sum.Rows.Count, Sum.Row})
     End Sub
