@@ -283,7 +283,8 @@ Partial Module ModProc
                         tmpGrid.Rows.EndDelete()
                         tmpGrid.Redraw = True
                         tmpGrid = Nothing
-                        ' DynInputGrid is reset only when the row being deleted is the summary grid's last.
+                        ' DynInputGrid is reset only when the row being deleted is the only one left in the
+                        ' summary grid: this runs before the delete, so the count still includes it.
                         If e.Grid.Rows.Count <= 1 Then
                             CType(e.DataWindow, DataWindow).Grid("DynInputGrid")?.Reset()
                         End If
