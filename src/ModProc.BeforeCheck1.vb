@@ -76,9 +76,7 @@ Partial Module ModProc
                 Dim sSQL As String = "Select a.FMaterielID,a.FColorID,a.FSizeID,a.FStockNumber,m.FPrice from Materiel_Stock_Check a Inner Join Base_Materiel m on a.FMaterielID=m.FID left outer join (Select cast(b.FMaterielID as varchar(10))+'/'+cast(b.FColorID as varchar(10))+'/'+cast(b.FSizeID as varchar(10)) as FKey from Bill_StorageCheck_Base a Inner Join Bill_StorageCheck_Detail b on a.FBillID=b.FBillID where a.FStorageID=" & iStorage & " And a.FDate='" & dCheckdate & "') b on cast(a.FMaterielID as varchar(10))+'/'+cast(a.FColorID as varchar(10))+'/'+cast(a.FSizeID as varchar(10))=b.FKey Where a.FStorageID=" & iStorage & " And a.FDate='" & dCheckdate & "' And a.FStockNumber<>0 And b.FKey Is Null"
                 Dim dt As DataTable = Cnn.GetDataTable(sSQL)
                 If dt.Rows.Count > 0 Then
-                    ' OkCancel (1) plus AbortRetryIgnore (2) equals YesNoCancel (3), which is why
-                    ' Yes, No and Cancel are handled below.
-                    Select Case (MsgBox("有【" & dt.Rows.Count & "】条库存数据未盘到，是否让系统自动添加到本盘点单内？", MsgBoxStyle.Question + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.OkCancel, "提示"))
+                    Select Case (MsgBox("有【" & dt.Rows.Count & "】条库存数据未盘到，是否让系统自动添加到本盘点单内？", MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, "提示"))
                         Case MsgBoxResult.Yes
                             Dim drCur As DataRow
                             Dim rowkey As String

@@ -14,8 +14,8 @@ Partial Module ModProc
             MsgBox("日期不能小于本月起始日期{" & MinDate & "}！", MsgBoxStyle.Exclamation, "提示")
             e.Cancel = True
         ElseIf e.DataWindow.BaseItemValue("FDate") > EasyUser.GetServerDate() Then
-            ' 7 is the No result, so only a No answer cancels. Yes keeps the future date.
-            If MsgBox("日期大于当前日期！是否继续？", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo, "提示") = 7 Then
+            ' Only a No answer cancels. Yes keeps the future date.
+            If MsgBox("日期大于当前日期！是否继续？", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo, "提示") = MsgBoxResult.No Then
                 e.Cancel = True
             End If
         End If
@@ -47,7 +47,7 @@ Partial Module ModProc
                                     Exit Sub
                                 End If
                             Next
-                            If MsgBox(Format(e.DataWindow.BaseItemValue("FTotalMoney") - .Cols("FMoney").Footer1Value, "#,##0.00") & "元不能分摊到采购入库单上，是否作为预付款？", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "提示") = 7 Then
+                            If MsgBox(Format(e.DataWindow.BaseItemValue("FTotalMoney") - .Cols("FMoney").Footer1Value, "#,##0.00") & "元不能分摊到采购入库单上，是否作为预付款？", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "提示") = MsgBoxResult.No Then
                                 e.Cancel = True
                                 Exit Sub
                             End If
@@ -83,7 +83,7 @@ Partial Module ModProc
                                     Exit Sub
                                 End If
                             Next
-                            If MsgBox(Format(e.DataWindow.BaseItemValue("FTotalMoney") - .Cols("FMoney").Footer1Value, "#,##0.00") & "元不能分摊到销售出库单上，是否作为预收款？", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "提示") = 7 Then
+                            If MsgBox(Format(e.DataWindow.BaseItemValue("FTotalMoney") - .Cols("FMoney").Footer1Value, "#,##0.00") & "元不能分摊到销售出库单上，是否作为预收款？", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "提示") = MsgBoxResult.No Then
                                 e.Cancel = True
                                 Exit Sub
                             End If
@@ -126,7 +126,7 @@ Partial Module ModProc
                             .ScrollToRow(k)
                             ' No is the default button. Answering No cancels the save, and Yes
                             ' moves on to the next row.
-                            If MsgBox("盘点单【" & strBillNo & "】已经存在款号【" & .Item(k, "FMaterielCode") & "】的盘点数据！是否忽略？", MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2 Or MsgBoxStyle.YesNo, "提示") = 7 Then
+                            If MsgBox("盘点单【" & strBillNo & "】已经存在款号【" & .Item(k, "FMaterielCode") & "】的盘点数据！是否忽略？", MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2 Or MsgBoxStyle.YesNo, "提示") = MsgBoxResult.No Then
                                 e.Cancel = True
                                 Exit Sub
                             End If

@@ -67,12 +67,11 @@ Partial Module ModProc
             Case "MoveInInform" '内部调入通知单（从仓库－金额为0 的不读入）
                 Select Case e.CommandName
                     Case "cmdUpdateSalePrice"
-                        ' 36 is Yes/No buttons (4) plus the question icon (32).
-                        If MsgBox("确定重新读取定价？", 36, "提示") = MsgBoxResult.Yes Then
-                            ' When OperateMode is 0 the saved rows are updated in the database
+                        If MsgBox("确定重新读取定价？", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "提示") = MsgBoxResult.Yes Then
+                            ' While browsing, the saved rows are updated in the database
                             ' and the window is reloaded. In any other mode only the grid's
                             ' prices are changed.
-                            If CType(e.DataWindow, DataWindow).OperateMode = 0 Then
+                            If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then
                                 ' The price is looked up for each materiel against the
                                 ' receiving store FInStoreID.
                                 Cnn.Execute("Update b set b.FPrice=dbo.getSalePrice(b.FMaterielID,a.FInStoreID) from Bill_StoreMove_Base a inner join " & _
@@ -130,7 +129,7 @@ Partial Module ModProc
                 Select Case e.CommandName
                     Case "cmdRetrive"
                         ' Retrieving replaces every row now in the grid.
-                        If MsgBox("执行重新检索结算单将清除当前已检索到的数据，确定执行？", 36, "提示") = MsgBoxResult.Yes Then
+                        If MsgBox("执行重新检索结算单将清除当前已检索到的数据，确定执行？", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "提示") = MsgBoxResult.Yes Then
                             Dim mGrid As EasyGrid
                             Dim mData As DataTable
                             mGrid = CType(e.DataWindow, DataWindow).Grid

@@ -15,9 +15,9 @@ Partial Module ModProc
             Case "SaleOutput"
                 Select Case e.Name
                     Case "BarCode"
-                        ' While OperateMode is 0 the barcode editor's keys are ignored, so nothing
+                        ' While browsing, the barcode editor's keys are ignored, so nothing
                         ' is added to the detail grid.
-                        If CType(e.DataWindow, DataWindow).OperateMode = 0 Then Exit Sub
+                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.Enter Then
                             ' The key is marked handled before the lookup, so the bill component
                             ' does not also act on this Enter even when no product matches.
@@ -61,7 +61,7 @@ Partial Module ModProc
             Case "Screen_MaterielPayInform"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = 0 Then Exit Sub
+                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
                             ' A value of 0 or less means no material has been picked yet, so there
                             ' is nothing to look up.
@@ -92,7 +92,7 @@ Partial Module ModProc
             Case "Bill_MaterielCheck"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = 0 Then Exit Sub
+                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
                             If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
@@ -116,7 +116,7 @@ Partial Module ModProc
             Case "Bill_MaterielBudget"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = 0 Then Exit Sub
+                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
                             If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
@@ -140,7 +140,7 @@ Partial Module ModProc
             Case "Bill_MaterielPlan"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = 0 Then Exit Sub
+                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
                             If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
@@ -165,8 +165,8 @@ Partial Module ModProc
     Private Sub BillEvent_KeyUp(ByVal sender As Object, e As Easy.Win.EasyBill.EventHandler.KeyEventArgs) Handles BillEvent.KeyUp
         Select Case e.TemplateID
             Case "SaleOutput"
-                ' While OperateMode is 0 none of the checkout function keys below do anything.
-                If CType(e.DataWindow, DataWindow).OperateMode = 0 Then Exit Sub
+                ' While browsing, none of the checkout function keys below do anything.
+                If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
                 Select Case e.KeyCode
                     Case Keys.F2 '查询
                         ' With SearchBarCode set to 1, F2 goes to the barcode editor; any other

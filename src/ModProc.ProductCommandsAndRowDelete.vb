@@ -203,10 +203,8 @@ Partial Module ModProc
                             If tmpGrid.Item(, "FStockNumber") > 0 Then
                                 EasyPrint.PrintCopies = CType(tmpGrid.Item(, "FStockNumber"), Integer)
                             End If
-                            ' OkCancel (1) plus AbortRetryIgnore (2) makes 3, the YesNoCancel
-                            ' style, so the box offers Yes, No and Cancel to match the cases
-                            ' below. Yes previews, No prints at once, and Cancel does neither.
-                            Select Case MsgBox("是否进行预览？", CType(MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.Question, MsgBoxStyle), "提示")
+                            ' Yes previews, No prints at once, and Cancel does neither.
+                            Select Case MsgBox("是否进行预览？", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Question, "提示")
                                 Case MsgBoxResult.Yes
                                     EasyPrint.Preview(tmpPrintTemplateName, tmpBill, "条码标签")
                                 Case MsgBoxResult.No
@@ -234,9 +232,9 @@ Partial Module ModProc
                             If tmpGrid.Item(, "FStockNumber") > 0 Then
                                 EasyPrint.PrintCopies = CType(tmpGrid.Item(, "FStockNumber"), Integer)
                             End If
-                            ' This uses the same 1 + 2 = 3 style as the ProdLabel branch. Yes
-                            ' previews, No prints, and Cancel gives no output.
-                            Select Case MsgBox("是否进行预览？", CType(MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.Question, MsgBoxStyle), "提示")
+                            ' As in the ProdLabel branch, Yes previews, No prints, and Cancel
+                            ' gives no output.
+                            Select Case MsgBox("是否进行预览？", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Question, "提示")
                                 Case MsgBoxResult.Yes
                                     EasyPrint.Preview(tmpPrintTemplateName, tmpBill, "条码标签")
                                 Case MsgBoxResult.No

@@ -109,8 +109,8 @@ Partial Module ModProc
             Case "SaleOutput"
                 Select Case e.Name
                     Case "BarCode"
-                        ' This only acts when OperateMode is non-zero.
-                        If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).OperateMode <> 0 Then
+                        ' This only acts when the bill is not being browsed.
+                        If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).OperateMode <> OperateModeEnum.Browse Then
                             e.Editor.Text = ""
                             Dim dt As Data.DataTable
                             Dim DetailGrid As Easy.Win.EasyGrid
