@@ -18,8 +18,8 @@ Partial Module ModProc
                 Dim FBillNo, sSql As String
                 Dim Err As Exception
 
-                FPayBillID = CInt(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FPayBillID"))
-                If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurPayMoney") <> 0 Then
+                FPayBillID = CInt(e.DataWindow.BaseItemValue("FPayBillID"))
+                If e.DataWindow.BaseItemValue("FCurPayMoney") <> 0 Then
                     Try
                         If FPayBillID = 0 Then
                             FPayBillID = CInt(EasyUser.GetDBKey("Bill_StockPay_Base", "FBillID"))
@@ -34,18 +34,18 @@ Partial Module ModProc
                                "(FBillID,FBillNo,FBillType,FDate,FStoreID,FProviderID,FAccountID,FMoney,FMaker," & _
                                "FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FComment,FStockBillID)" & _
                                "Values(@p0,@p1,'StockPay',@p2,@p3,@p4,@p5,@p6,@p7,@p8,0,0,@p7,@p9,@p10,@p11)"
-                        Cnn.Execute(sSql, FPayBillID, FBillNo, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate"), _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FProviderID"), _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FAccountID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurPayMoney"), _
-                               EasyUser.GetLoginUserRealName, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
-                               "由加工入库单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & "自动生成的付款单，不能对它修改或删除！", e.BillID)
+                        Cnn.Execute(sSql, FPayBillID, FBillNo, e.DataWindow.BaseItemValue("FDate"), _
+                               e.DataWindow.BaseItemValue("FStoreID"), e.DataWindow.BaseItemValue("FProviderID"), _
+                               e.DataWindow.BaseItemValue("FAccountID"), e.DataWindow.BaseItemValue("FCurPayMoney"), _
+                               EasyUser.GetLoginUserRealName, e.DataWindow.BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
+                               "由加工入库单" & e.DataWindow.BaseItemValue("FBillNo") & "自动生成的付款单，不能对它修改或删除！", e.BillID)
 
                         sSql = "Insert into Bill_StockPay_Detail" & _
                                "(FBillID,FOrder,FStockInputBillID,FInputMoney,FPayMoney,FLessMoney,FMoney)" & _
                                "values(" & FPayBillID & ",1," & e.BillID & "," & _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMoney") & "," & _
-                               "0," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMoney") & "," & _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurPayMoney") & ")"
+                               e.DataWindow.BaseItemValue("FMoney") & "," & _
+                               "0," & e.DataWindow.BaseItemValue("FMoney") & "," & _
+                               e.DataWindow.BaseItemValue("FCurPayMoney") & ")"
                         Cnn.Execute(sSql)
 
                         '更新入库单的付款单头表ID
@@ -71,8 +71,8 @@ Partial Module ModProc
                 Dim FBillNo, sSql As String
                 Dim Err As Exception
 
-                FGatherBillID = CInt(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FGatherBillID"))
-                If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurGatherMoney") <> 0 Then
+                FGatherBillID = CInt(e.DataWindow.BaseItemValue("FGatherBillID"))
+                If e.DataWindow.BaseItemValue("FCurGatherMoney") <> 0 Then
                     Try
                         If FGatherBillID = 0 Then
                             FGatherBillID = CInt(EasyUser.GetDBKey("Bill_SaleGather_Base", "FBillID"))
@@ -87,18 +87,18 @@ Partial Module ModProc
                                "(FBillID,FBillNo,FBillType,FDate,FStoreID,FClientID,FAccountID,FMoney,FMaker," & _
                                "FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FComment,FSaleBillID)" & _
                                "Values(@p0,@p1,'SaleGather',@p2,@p3,@p4,@p5,@p6,@p7,@p8,0,0,@p7,@p9,@p10,@p11)"
-                        Cnn.Execute(sSql, FGatherBillID, FBillNo, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate"), _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FClientID"), _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FAccountID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurGatherMoney"), _
-                               EasyUser.GetLoginUserRealName, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
-                               "由销售出库单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & "自动生成的收款单，不能对它修改或删除！", e.BillID)
+                        Cnn.Execute(sSql, FGatherBillID, FBillNo, e.DataWindow.BaseItemValue("FDate"), _
+                               e.DataWindow.BaseItemValue("FStoreID"), e.DataWindow.BaseItemValue("FClientID"), _
+                               e.DataWindow.BaseItemValue("FAccountID"), e.DataWindow.BaseItemValue("FCurGatherMoney"), _
+                               EasyUser.GetLoginUserRealName, e.DataWindow.BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
+                               "由销售出库单" & e.DataWindow.BaseItemValue("FBillNo") & "自动生成的收款单，不能对它修改或删除！", e.BillID)
 
                         sSql = "Insert into Bill_SaleGather_Detail" & _
                                "(FBillID,FOrder,FSaleOutBillID,FSaleMoney,FGatherMoney,FLessMoney,FMoney)" & _
                                "values(" & FGatherBillID & ",1," & e.BillID & "," & _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMoney") & "," & _
-                               "0," & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMoney") & "," & _
-                               CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurGatherMoney") & ")"
+                               e.DataWindow.BaseItemValue("FMoney") & "," & _
+                               "0," & e.DataWindow.BaseItemValue("FMoney") & "," & _
+                               e.DataWindow.BaseItemValue("FCurGatherMoney") & ")"
                         Cnn.Execute(sSql)
 
                         '更新出库单的收款单头表ID
@@ -126,7 +126,7 @@ Partial Module ModProc
                 Dim Grid As Easy.Win.EasyGrid
                 Dim Err As Exception
 
-                FLossBillID = CInt(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FLossBillID"))
+                FLossBillID = CInt(e.DataWindow.BaseItemValue("FLossBillID"))
                 Try
                     If FLossBillID = 0 Then
                         FLossBillID = CInt(EasyUser.GetDBKey("Bill_Loss_Base", "FBillID"))
@@ -141,12 +141,12 @@ Partial Module ModProc
                            "(FBillID,FBillNo,FBillType,FDate,FStoreID,FStorageID,FMaker," & _
                            "FMakeDate,FDisabled,FCheck1,FChecker1,FCheckDate1,FRemark,FCheckBillID)" & _
                            "Values(@p0,@p1,'LossBill',@p2,@p3,@p4,@p5,@p6,0,0,@p5,@p7,@p8,@p9)"
-                    Cnn.Execute(sSql, FLossBillID, FBillNo, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDate"), _
-                           CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStoreID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), _
-                           EasyUser.GetLoginUserRealName, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
-                           "由盘点单" & CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FBillNo") & "自动生成的损溢单，不能对它修改或删除！", e.BillID)
+                    Cnn.Execute(sSql, FLossBillID, FBillNo, e.DataWindow.BaseItemValue("FDate"), _
+                           e.DataWindow.BaseItemValue("FStoreID"), e.DataWindow.BaseItemValue("FStorageID"), _
+                           EasyUser.GetLoginUserRealName, e.DataWindow.BaseItemValue("FMakeDate"), EasyUser.GetServerDate, _
+                           "由盘点单" & e.DataWindow.BaseItemValue("FBillNo") & "自动生成的损溢单，不能对它修改或删除！", e.BillID)
 
-                    Grid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_StorageCheck_Detail")
+                    Grid = e.DataWindow.Grid("Bill_StorageCheck_Detail")
                     For i = 0 To Grid.Rows.Count - 1
                         If Grid.Item(i, "FMarginNumber") <> 0 Or Grid.Item(i, "FMarginMoney") <> 0 Then
                             sSql = "Insert into Bill_Loss_Detail(FBillID,FOrder,FMaterielID,FColorID,FSizeID,FNumber,FPrice,FMoney)" & _

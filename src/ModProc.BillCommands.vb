@@ -15,37 +15,37 @@ Partial Module ModProc
     Private Sub BillEvent_CommandClick(ByVal sender As System.Object, ByVal e As Easy.Win.EasyBill.EventHandler.CommandClickEventArgs) Handles BillEvent.CommandClick
         Select Case e.CommandName
             Case "cmdAddRow" '集合的添加
-                Dim mGrid As EasyGrid = DirectCast(e.DataWindow, DataWindow).Grid("DetailSumGrid")
+                Dim mGrid As EasyGrid = e.DataWindow.Grid("DetailSumGrid")
                 If Not mGrid Is Nothing Then
                     ' A pending edit in DynInputGrid is committed before rows change, so it is
                     ' not lost when the current summary row moves.
-                    If TypeOf CType(e.DataWindow, ContainerControl).ActiveControl Is EasyGrid Then
-                        Dim mActGrid As EasyGrid = CType(CType(e.DataWindow, ContainerControl).ActiveControl, EasyGrid)
+                    If TypeOf e.DataWindow.ActiveControl Is EasyGrid Then
+                        Dim mActGrid As EasyGrid = CType(e.DataWindow.ActiveControl, EasyGrid)
                         If mActGrid.Name = "DynInputGrid" Then
                             mActGrid.FinishEditing()
                         End If
                     End If
-                    CType(e.DataWindow, DataWindow).GridAddRow(mGrid)
+                    e.DataWindow.GridAddRow(mGrid)
                     ' UnDoDefault stops the bill's own handling of the command, so only one
                     ' row is added.
                     e.UnDoDefault = True
                 End If
             Case "cmdInsertRow" '集合的插入
-                Dim mGrid As EasyGrid = DirectCast(e.DataWindow, DataWindow).Grid("DetailSumGrid")
+                Dim mGrid As EasyGrid = e.DataWindow.Grid("DetailSumGrid")
                 If Not mGrid Is Nothing Then
-                    If TypeOf CType(e.DataWindow, ContainerControl).ActiveControl Is EasyGrid Then
-                        Dim mActGrid As EasyGrid = CType(CType(e.DataWindow, ContainerControl).ActiveControl, EasyGrid)
+                    If TypeOf e.DataWindow.ActiveControl Is EasyGrid Then
+                        Dim mActGrid As EasyGrid = CType(e.DataWindow.ActiveControl, EasyGrid)
                         If mActGrid.Name = "DynInputGrid" Then
                             mActGrid.FinishEditing()
                         End If
                     End If
-                    CType(e.DataWindow, DataWindow).GridInsertRow(mGrid)
+                    e.DataWindow.GridInsertRow(mGrid)
                     e.UnDoDefault = True
                 End If
             Case "cmdDeleteRow" '集合的删除
-                Dim mGrid As EasyGrid = DirectCast(e.DataWindow, DataWindow).Grid("DetailSumGrid")
+                Dim mGrid As EasyGrid = e.DataWindow.Grid("DetailSumGrid")
                 If Not mGrid Is Nothing Then
-                    CType(e.DataWindow, DataWindow).GridDeleteRow(mGrid)
+                    e.DataWindow.GridDeleteRow(mGrid)
                     e.UnDoDefault = True
                 End If
         End Select
@@ -57,9 +57,9 @@ Partial Module ModProc
                         Dim mData As DataTable
                         ' Only order data for the bill's provider is offered. When mData is
                         ' Nothing the grid is left as it is.
-                        mData = EasyBill.SelCustomData("StockOrderData", "a.FProviderID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FProviderID"))
+                        mData = EasyBill.SelCustomData("StockOrderData", "a.FProviderID=" & e.DataWindow.BaseItemValue("FProviderID"))
                         If Not mData Is Nothing Then
-                            EasyBill.FillGrid(DirectCast(e.DataWindow, DataWindow).Grid, mData)
+                            EasyBill.FillGrid(e.DataWindow.Grid, mData)
                             mData.Dispose()
                             mData = Nothing
                         End If
@@ -71,7 +71,7 @@ Partial Module ModProc
                             ' While browsing, the saved rows are updated in the database
                             ' and the window is reloaded. In any other mode only the grid's
                             ' prices are changed.
-                            If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then
+                            If e.DataWindow.OperateMode = OperateModeEnum.Browse Then
                                 ' The price is looked up for each materiel against the
                                 ' receiving store FInStoreID.
                                 Cnn.Execute("Update b set b.FPrice=dbo.getSalePrice(b.FMaterielID,a.FInStoreID) from Bill_StoreMove_Base a inner join " & _
@@ -79,10 +79,10 @@ Partial Module ModProc
                                 ' This must run after the price update, since FMoney is
                                 ' rebuilt from the new FPrice, e.g. 3 × 19.99 = 59.97.
                                 Cnn.Execute("Update Bill_StoreMove_DetailSum set FMoney=round(FNumber*FPrice,2) Where FBillID=" & e.BillID)
-                                CType(e.DataWindow, DataWindow).RefreshData()
+                                e.DataWindow.RefreshData()
                             Else
-                                Dim mInStoreID As Integer = CType(CType(e.DataWindow, DataWindow).BaseItemValue("FInStoreID"), Integer)
-                                Dim mGrid As EasyGrid = CType(e.DataWindow, DataWindow).Grid("DetailSumGrid")
+                                Dim mInStoreID As Integer = CType(e.DataWindow.BaseItemValue("FInStoreID"), Integer)
+                                Dim mGrid As EasyGrid = e.DataWindow.Grid("DetailSumGrid")
                                 Dim i As Integer
                                 For i = 0 To mGrid.Rows.Count - 1
                                     ' One price query is made per grid row.
@@ -118,9 +118,9 @@ Partial Module ModProc
                 Select Case e.CommandName
                     Case "cmdSelOrderDetail"
                         Dim mData As DataTable
-                        mData = EasyBill.SelCustomData("SaleOrderData", "a.FClientID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FClientID"))
+                        mData = EasyBill.SelCustomData("SaleOrderData", "a.FClientID=" & e.DataWindow.BaseItemValue("FClientID"))
                         If Not mData Is Nothing Then
-                            EasyBill.FillGrid(DirectCast(e.DataWindow, DataWindow).Grid, mData)
+                            EasyBill.FillGrid(e.DataWindow.Grid, mData)
                             mData.Dispose()
                             mData = Nothing
                         End If
@@ -132,7 +132,7 @@ Partial Module ModProc
                         If MsgBox("执行重新检索结算单将清除当前已检索到的数据，确定执行？", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "提示") = MsgBoxResult.Yes Then
                             Dim mGrid As EasyGrid
                             Dim mData As DataTable
-                            mGrid = CType(e.DataWindow, DataWindow).Grid
+                            mGrid = e.DataWindow.Grid
                             ' Redraw stays off while the grid is cleared and filled, and is
                             ' turned back on after both branches.
                             mGrid.Redraw = False
@@ -143,35 +143,35 @@ Partial Module ModProc
                             ' gathered, rounded to 2 places, e.g. 1000 - 350.5 = 649.5.
                             ' Ordering by FDate is what makes the auto apportion settle the
                             ' oldest bills first.
-                            If CType(e.DataWindow, DataWindow).BaseItemValue("FType") = 1 Then '采购入库
+                            If e.DataWindow.BaseItemValue("FType") = 1 Then '采购入库
                                 If e.TemplateID = "StockPay" Then  '供应商货款结算
                                     ' FLessAbleMoney is the provider's money not yet spread
                                     ' over bills; isnull makes it 0 when unset. Providers and
                                     ' clients are both looked up in Base_Client.
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionPayMoney,0) from Base_Client Where FID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FProviderID"))
+                                    e.DataWindow.BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionPayMoney,0) from Base_Client Where FID=" & e.DataWindow.BaseItemValue("FProviderID"))
                                     mData = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FStockMoney,a.FPayMoney,Round(a.FMoney-isnull(a.FPayMoney,0),2) as FLessMoney " & _
-                                    "From Bill_StockInput_Base a Where a.FProviderID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FProviderID") & " And a.FCheck1 =1" & _
+                                    "From Bill_StockInput_Base a Where a.FProviderID=" & e.DataWindow.BaseItemValue("FProviderID") & " And a.FCheck1 =1" & _
                                     " And Round(a.FMoney-isnull(a.FPayMoney,0),2)<>0 Order By a.FDate")
                                 Else '客户收款
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionGatherMoney,0) from Base_Client Where FID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FClientID"))
+                                    e.DataWindow.BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionGatherMoney,0) from Base_Client Where FID=" & e.DataWindow.BaseItemValue("FClientID"))
                                     mData = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FSaleMoney,a.FGatherMoney,Round(a.FMoney-isnull(a.FGatherMoney,0),2) as FLessMoney " & _
-                                    "From Bill_SaleOutput_Base a Where a.FClientID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FClientID") & " And a.FCheck1 =1" & _
+                                    "From Bill_SaleOutput_Base a Where a.FClientID=" & e.DataWindow.BaseItemValue("FClientID") & " And a.FCheck1 =1" & _
                                     " And Round(a.FMoney-isnull(a.FGatherMoney,0),2)<>0 Order By a.FDate")
                                 End If
-                                CType(e.DataWindow, DataWindow).Grid.Rows.DeleteAll()
+                                e.DataWindow.Grid.Rows.DeleteAll()
                                 EasyBill.FillGrid(mGrid, mData)
                                 mData.Dispose()
                                 mData = Nothing
                             Else '采购入库为负的单据
                                 If e.TemplateID = "StockPay" Then  '供应商货款结算
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionPayMoney,0) from Base_Client Where FID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FProviderID"))
+                                    e.DataWindow.BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionPayMoney,0) from Base_Client Where FID=" & e.DataWindow.BaseItemValue("FProviderID"))
                                     mData = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FStockMoney,a.FPayMoney,Round(a.FMoney-isnull(a.FPayMoney,0),2) as FLessMoney " & _
-                                    "From Bill_StockInput_Base a Where a.FProviderID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FProviderID") & " And a.FCheck1 =1" & _
+                                    "From Bill_StockInput_Base a Where a.FProviderID=" & e.DataWindow.BaseItemValue("FProviderID") & " And a.FCheck1 =1" & _
                                     " And Round(a.FMoney-isnull(a.FPayMoney,0),2)<>0 And a.FMoney<0 Order By a.FDate")
                                 Else '客户收款
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionGatherMoney,0) from Base_Client Where FID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FClientID"))
+                                    e.DataWindow.BaseItemValue("FLessAbleMoney") = Cnn.GetSingleValue("Select isnull(FUnApportionGatherMoney,0) from Base_Client Where FID=" & e.DataWindow.BaseItemValue("FClientID"))
                                     mData = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FSaleMoney,a.FGatherMoney,Round(a.FMoney-isnull(a.FGatherMoney,0),2) as FLessMoney " & _
-                                    "From Bill_SaleOutput_Base a Where a.FClientID=" & CType(e.DataWindow, DataWindow).BaseItemValue("FClientID") & " And a.FCheck1 =1" & _
+                                    "From Bill_SaleOutput_Base a Where a.FClientID=" & e.DataWindow.BaseItemValue("FClientID") & " And a.FCheck1 =1" & _
                                     " And Round(a.FMoney-isnull(a.FGatherMoney,0),2)<>0 And a.FMoney<0 Order By a.FDate")
                                 End If
                                 EasyBill.FillGrid(mGrid, mData)
@@ -181,7 +181,7 @@ Partial Module ModProc
                             mGrid.Redraw = True
                         End If
                     Case "cmdSetAll"
-                        Dim mGrid As EasyGrid = CType(e.DataWindow, DataWindow).Grid
+                        Dim mGrid As EasyGrid = e.DataWindow.Grid
                         Dim i As Integer
                         ' Each row is set to pay its whole outstanding balance.
                         For i = 0 To mGrid.Rows.Count - 1
@@ -190,14 +190,14 @@ Partial Module ModProc
                         ' With FType 1 the header amount is the grid's FMoney footer less the
                         ' unspread money, e.g. footer 1200 and FLessAbleMoney 200 give 1000.
                         ' Other types take the footer unchanged.
-                        If CType(e.DataWindow, DataWindow).BaseItemValue("FType") = 1 Then
-                            CType(e.DataWindow, DataWindow).BaseItemValue("FMoney") = mGrid.Cols("FMoney").Footer1Value - CType(e.DataWindow, DataWindow).BaseItemValue("FLessAbleMoney")
+                        If e.DataWindow.BaseItemValue("FType") = 1 Then
+                            e.DataWindow.BaseItemValue("FMoney") = mGrid.Cols("FMoney").Footer1Value - e.DataWindow.BaseItemValue("FLessAbleMoney")
                         Else
-                            CType(e.DataWindow, DataWindow).BaseItemValue("FMoney") = mGrid.Cols("FMoney").Footer1Value
+                            e.DataWindow.BaseItemValue("FMoney") = mGrid.Cols("FMoney").Footer1Value
                         End If
                         mGrid = Nothing
                     Case "cmdAutoApportion"
-                        Dim mGrid As EasyGrid = CType(e.DataWindow, DataWindow).Grid
+                        Dim mGrid As EasyGrid = e.DataWindow.Grid
                         Dim i As Integer
                         Dim mApportionMoney As Double
                         ' All rows are zeroed first so rows after the stop point don't keep
@@ -207,11 +207,11 @@ Partial Module ModProc
                         Next
                         ' With FType 1 the amount to spread is the absolute FTotalMoney; any
                         ' other type spreads the header FMoney as entered.
-                        Select Case CShort(CType(e.DataWindow, DataWindow).BaseItemValue("FType"))
+                        Select Case CShort(e.DataWindow.BaseItemValue("FType"))
                             Case 1
-                                mApportionMoney = Math.Abs(CType(e.DataWindow, DataWindow).BaseItemValue("FTotalMoney"))
+                                mApportionMoney = Math.Abs(e.DataWindow.BaseItemValue("FTotalMoney"))
                             Case Else
-                                mApportionMoney = CType(e.DataWindow, DataWindow).BaseItemValue("FMoney")
+                                mApportionMoney = e.DataWindow.BaseItemValue("FMoney")
                         End Select
                         ' Works down the rows in grid order, oldest bill first after a
                         ' retrieve. Each row is paid in full while money is left. The row
@@ -236,10 +236,10 @@ Partial Module ModProc
                     Case "cmdReloadAccount" '重读帐存
                         ' Each row's book quantity is read from Materiel_Stock_Check for its
                         ' materiel, colour and size in the bill's store on the bill's date.
-                        Dim iStorageID As Integer = CType(CType(e.DataWindow, DataWindow).BaseItemValue("FStorageID"), Integer)
-                        Dim sBillDate As String = Format(CType(e.DataWindow, DataWindow).BaseItemValue("FDate"), "yyyy-MM-dd")
+                        Dim iStorageID As Integer = CType(e.DataWindow.BaseItemValue("FStorageID"), Integer)
+                        Dim sBillDate As String = Format(e.DataWindow.BaseItemValue("FDate"), "yyyy-MM-dd")
                         Dim mGrid As EasyGrid
-                        mGrid = CType(e.DataWindow, DataWindow).Grid("Bill_StorageCheck_Detail")
+                        mGrid = e.DataWindow.Grid("Bill_StorageCheck_Detail")
                         Dim i As Integer
                         For i = 0 To mGrid.Rows.Count - 1
                             mGrid(i, "FAccountNumber") = Cnn.GetSingleValue("Select FStockNumber from Materiel_Stock_Check Where FMaterielID=" & _
@@ -247,18 +247,18 @@ Partial Module ModProc
                             mGrid(i, "FSizeID") & " And FStorageID=" & iStorageID & " And FDate='" & sBillDate & "'")
                         Next
                         mGrid = Nothing
-                        EasyUser.WriteOperateLog("重读帐存。单号：" & CType(e.DataWindow, DataWindow).BaseItemValue("FBillNo"), 0)
+                        EasyUser.WriteOperateLog("重读帐存。单号：" & e.DataWindow.BaseItemValue("FBillNo"), 0)
                     ' Reads the audited stocktake entry bills for the same store and date. It
                     ' writes their totals into the summary grid per materiel and into
                     ' DetailSaveGrid per colour and size. Matching rows are overwritten, not
                     ' added to, so running it twice gives the same quantities.
                     Case "cmdReadInput"
-                        Dim iStorageID As Integer = CType(CType(e.DataWindow, DataWindow).BaseItemValue("FStorageID"), Integer)
+                        Dim iStorageID As Integer = CType(e.DataWindow.BaseItemValue("FStorageID"), Integer)
                         ' The date is formatted as yyyy-MM-dd because it is compared to
                         ' a.FDate as a quoted string.
-                        Dim sBillDate As String = Format(CType(e.DataWindow, DataWindow).BaseItemValue("FDate"), "yyyy-MM-dd")
+                        Dim sBillDate As String = Format(e.DataWindow.BaseItemValue("FDate"), "yyyy-MM-dd")
                         Dim mGrid As EasyGrid
-                        mGrid = CType(e.DataWindow, DataWindow).Grid("DetailSumGrid")
+                        mGrid = e.DataWindow.Grid("DetailSumGrid")
                         ' Editing is blocked while rows are written and turned back on once
                         ' loading ends.
                         mGrid.AllowEditing = False
@@ -302,7 +302,7 @@ Partial Module ModProc
                             " on a.FBillID=b.FBillID Where a.FStorageID=" & iStorageID & " And a.FDate='" & _
                             sBillDate & "' And b.FMaterielID=" & mRow("FMaterielID") & " And a.FCheck1=1 Group By b.FColorID,b.FSizeID")
                             Dim mDataGrid As EasyGrid
-                            mDataGrid = CType(e.DataWindow, DataWindow).Grid("DetailSaveGrid")
+                            mDataGrid = e.DataWindow.Grid("DetailSaveGrid")
                             Dim mDetailRow As System.Data.DataRow
                             For Each mDetailRow In mDetailData.Rows
                                 ' A detail row is found by materiel, colour and size together.
@@ -330,7 +330,7 @@ Partial Module ModProc
                         mGrid.AllowEditing = True
                         ' Redraws the size input grid for the summary grid's current row, so
                         ' it shows the quantities just loaded.
-                        ShowDynSizeGridData(CType(e.DataWindow, DataWindow).BaseItemValue("FStorageID"), CType(CType(e.DataWindow, DataWindow).Grid("DetailSumGrid").Item(, "FMaterielID"), Integer), CType(CType(e.DataWindow, DataWindow).Grid("DetailSumGrid").Item(, "FRowKey"), String), CType(e.DataWindow, DataWindow).Grid("DynInputGrid"), CType(e.DataWindow, DataWindow).Grid("DetailSaveGrid"), 0)
+                        ShowDynSizeGridData(e.DataWindow.BaseItemValue("FStorageID"), CType(e.DataWindow.Grid("DetailSumGrid").Item(, "FMaterielID"), Integer), CType(e.DataWindow.Grid("DetailSumGrid").Item(, "FRowKey"), String), e.DataWindow.Grid("DynInputGrid"), e.DataWindow.Grid("DetailSaveGrid"), 0)
                         pfrm.Close()
                         pfrm.Dispose()
                         pfrm = Nothing

@@ -17,7 +17,7 @@ Partial Module ModProc
                     Case "BarCode"
                         ' While browsing, the barcode editor's keys are ignored, so nothing
                         ' is added to the detail grid.
-                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
+                        If e.DataWindow.OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.Enter Then
                             ' The key is marked handled before the lookup, so the bill component
                             ' does not also act on this Enter even when no product matches.
@@ -28,7 +28,7 @@ Partial Module ModProc
                             If Not rowBM Is Nothing Then
                                 ' Every scan appends a new row with quantity 1. Scanning the same
                                 ' barcode twice gives two rows, not one row with quantity 2.
-                                With CType(e.DataWindow, DataWindow).Grid("Bill_SaleOutput_Detail").Rows.Add()
+                                With e.DataWindow.Grid("Bill_SaleOutput_Detail").Rows.Add()
                                     .Item("FBarCode") = rowBM.Item("FBarCode")
                                     .Item("FColorID") = rowBM.Item("FColorID")
                                     .Item("FSizeID") = rowBM.Item("FSizeID")
@@ -46,11 +46,11 @@ Partial Module ModProc
                             e.Editor.Text = ""
                             Dim dtMateriel As DataTable = EasyBase.BaseSelect("Base_Materiel", "Base_Materiel.FDisabled=0", "", False)
                             If Not dtMateriel Is Nothing Then
-                                Dim gKu As EasyGrid = CType(e.DataWindow, DataWindow).Grid("Bill_SaleOutput_Detail")
+                                Dim gKu As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
                                 ' Only the first selected material is passed on. The colour and
                                 ' size rows are built against the storage currently chosen on the
                                 ' bill.
-                                If GetColorSizeDetail(gKu, CInt(dtMateriel.Rows(0).Item("FID")), CType(e.DataWindow, DataWindow).BaseItemValue("FStorageID")) Then
+                                If GetColorSizeDetail(gKu, CInt(dtMateriel.Rows(0).Item("FID")), e.DataWindow.BaseItemValue("FStorageID")) Then
                                     ShowPanelMsg(e.DataWindow, gKu, gKu.Row)
                                 End If
                                 dtMateriel.Dispose()
@@ -61,26 +61,26 @@ Partial Module ModProc
             Case "Screen_MaterielPayInform"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
+                        If e.DataWindow.OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
                             ' A value of 0 or less means no material has been picked yet, so there
                             ' is nothing to look up.
-                            If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
+                            If e.DataWindow.BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
                             Else
                                 ' Grouping collapses the material's colour and size rows into one
                                 ' row per material. The fields are filled only when exactly one
                                 ' row comes back; otherwise nothing changes.
-                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
+                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + e.DataWindow.BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
                                 If drBase.Count = 1 Then
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
+                                    e.DataWindow.BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
                                     e.Editor.Text = drBase.Item(0).Item("款号")
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FModel") = drBase.Item(0).Item("型号")
-                                    If Not CType(e.DataWindow, DataWindow).Grid(0) Is Nothing Then
-                                        With CType(e.DataWindow, DataWindow).Grid(0).Item("FMaterielName")
+                                    e.DataWindow.BaseItemValue("FModel") = drBase.Item(0).Item("型号")
+                                    If Not e.DataWindow.Grid(0) Is Nothing Then
+                                        With e.DataWindow.Grid(0).Item("FMaterielName")
                                             ' IsNew is true only while a new bill is being added
                                             ' and the window's Tag is Nothing.
-                                            .IsNew = CType(e.DataWindow, DataWindow).IsAddNew AndAlso CType(e.DataWindow, DataWindow).Tag Is Nothing
+                                            .IsNew = e.DataWindow.IsAddNew AndAlso e.DataWindow.Tag Is Nothing
                                             .Text = drBase(0).Item("品名")
                                         End With
                                     End If
@@ -92,19 +92,19 @@ Partial Module ModProc
             Case "Bill_MaterielCheck"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
+                        If e.DataWindow.OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
-                            If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
+                            If e.DataWindow.BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
                             Else
-                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
+                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + e.DataWindow.BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
                                 If drBase.Count = 1 Then
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
+                                    e.DataWindow.BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
                                     e.Editor.Text = drBase.Item(0).Item("款号")
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FModel") = drBase.Item(0).Item("型号")
-                                    If Not CType(e.DataWindow, DataWindow).Grid(0) Is Nothing Then
-                                        With CType(e.DataWindow, DataWindow).Grid(0).Item("FMaterielName")
-                                            .IsNew = CType(e.DataWindow, DataWindow).IsAddNew AndAlso CType(e.DataWindow, DataWindow).Tag Is Nothing
+                                    e.DataWindow.BaseItemValue("FModel") = drBase.Item(0).Item("型号")
+                                    If Not e.DataWindow.Grid(0) Is Nothing Then
+                                        With e.DataWindow.Grid(0).Item("FMaterielName")
+                                            .IsNew = e.DataWindow.IsAddNew AndAlso e.DataWindow.Tag Is Nothing
                                             .Text = drBase(0).Item("品名")
                                         End With
                                     End If
@@ -116,19 +116,19 @@ Partial Module ModProc
             Case "Bill_MaterielBudget"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
+                        If e.DataWindow.OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
-                            If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
+                            If e.DataWindow.BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
                             Else
-                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
+                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + e.DataWindow.BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
                                 If drBase.Count = 1 Then
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
+                                    e.DataWindow.BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
                                     e.Editor.Text = drBase.Item(0).Item("款号")
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FModel") = drBase.Item(0).Item("型号")
-                                    If Not CType(e.DataWindow, DataWindow).Grid(0) Is Nothing Then
-                                        With CType(e.DataWindow, DataWindow).Grid(0).Item("FMaterielName")
-                                            .IsNew = CType(e.DataWindow, DataWindow).IsAddNew AndAlso CType(e.DataWindow, DataWindow).Tag Is Nothing
+                                    e.DataWindow.BaseItemValue("FModel") = drBase.Item(0).Item("型号")
+                                    If Not e.DataWindow.Grid(0) Is Nothing Then
+                                        With e.DataWindow.Grid(0).Item("FMaterielName")
+                                            .IsNew = e.DataWindow.IsAddNew AndAlso e.DataWindow.Tag Is Nothing
                                             .Text = drBase(0).Item("品名")
                                         End With
                                     End If
@@ -140,19 +140,19 @@ Partial Module ModProc
             Case "Bill_MaterielPlan"
                 Select Case e.Name
                     Case "FMaterielID"
-                        If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
+                        If e.DataWindow.OperateMode = OperateModeEnum.Browse Then Exit Sub
                         If e.KeyCode = Keys.F2 Then
-                            If CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") <= 0 Then
+                            If e.DataWindow.BaseItemValue("FMaterielID") <= 0 Then
                                 MsgBox("请先选择商品！", MsgBoxStyle.Exclamation, "提示")
                             Else
-                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
+                                Dim drBase As DataRowCollection = Cnn.GetDataTable("Select FID,FCode as 款号,FMaterielName as 品名,FAreaID,FModel as 型号 from vieProduct_Detail where FID=" + e.DataWindow.BaseItemValue("FMaterielID").ToString + " group by FID,FCode,FMaterielName,FAreaID,FModel").Rows
                                 If drBase.Count = 1 Then
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
+                                    e.DataWindow.BaseItemValue("FMaterielID") = drBase.Item(0).Item("FID")
                                     e.Editor.Text = drBase.Item(0).Item("款号")
-                                    CType(e.DataWindow, DataWindow).BaseItemValue("FModel") = drBase.Item(0).Item("型号")
-                                    If Not CType(e.DataWindow, DataWindow).Grid(0) Is Nothing Then
-                                        With CType(e.DataWindow, DataWindow).Grid(0).Item("FMaterielName")
-                                            .IsNew = CType(e.DataWindow, DataWindow).IsAddNew AndAlso CType(e.DataWindow, DataWindow).Tag Is Nothing
+                                    e.DataWindow.BaseItemValue("FModel") = drBase.Item(0).Item("型号")
+                                    If Not e.DataWindow.Grid(0) Is Nothing Then
+                                        With e.DataWindow.Grid(0).Item("FMaterielName")
+                                            .IsNew = e.DataWindow.IsAddNew AndAlso e.DataWindow.Tag Is Nothing
                                             .Text = drBase(0).Item("品名")
                                         End With
                                     End If
@@ -166,39 +166,39 @@ Partial Module ModProc
         Select Case e.TemplateID
             Case "SaleOutput"
                 ' While browsing, none of the checkout function keys below do anything.
-                If CType(e.DataWindow, DataWindow).OperateMode = OperateModeEnum.Browse Then Exit Sub
+                If e.DataWindow.OperateMode = OperateModeEnum.Browse Then Exit Sub
                 Select Case e.KeyCode
                     Case Keys.F2 '查询
                         ' With SearchBarCode set to 1, F2 goes to the barcode editor; any other
                         ' value goes to the product picker.
-                        If CType(e.DataWindow, DataWindow).BaseItemValue("SearchBarCode") = 1 Then
-                            CType(e.DataWindow, DataWindow).BaseItemEditor("BarCode").Focus()
-                        Else : CType(e.DataWindow, DataWindow).BaseItemEditor("FProductID").Focus()
+                        If e.DataWindow.BaseItemValue("SearchBarCode") = 1 Then
+                            e.DataWindow.BaseItemEditor("BarCode").Focus()
+                        Else : e.DataWindow.BaseItemEditor("FProductID").Focus()
                         End If
                     Case Keys.F3 '结账
                         ' Focus moves to the matching button before its action runs, the same
                         ' order as clicking it. F4, F5 and F6 below follow this pattern.
-                        CType(e.DataWindow, DataWindow).Button("btnAccount").Focus()
+                        e.DataWindow.Button("btnAccount").Focus()
                         AccountSale(e.DataWindow)
                     Case Keys.F4 '清除
-                        CType(e.DataWindow, DataWindow).Button("btnClear").Focus()
+                        e.DataWindow.Button("btnClear").Focus()
                         ClearSale(e.DataWindow)
                     Case Keys.F5
-                        CType(e.DataWindow, DataWindow).Button("btnSaveTemp").Focus()
+                        e.DataWindow.Button("btnSaveTemp").Focus()
                         SaveTemp(e.DataWindow)
                     Case Keys.F6
-                        CType(e.DataWindow, DataWindow).Button("btnLoadTemp").Focus()
+                        e.DataWindow.Button("btnLoadTemp").Focus()
                         LoadTemp(e.DataWindow)
                     Case Keys.F7
-                        CType(e.DataWindow, DataWindow).BaseItemEditor("BuyNumber").Focus()
+                        e.DataWindow.BaseItemEditor("BuyNumber").Focus()
                     Case Keys.F8 '抹零
-                        CType(e.DataWindow, DataWindow).BaseItemEditor("Discount1").Focus()
+                        e.DataWindow.BaseItemEditor("Discount1").Focus()
                     Case Keys.F9 '优惠
-                        CType(e.DataWindow, DataWindow).BaseItemEditor("FDiscountBillID").Focus()
+                        e.DataWindow.BaseItemEditor("FDiscountBillID").Focus()
                     Case Keys.F11 '结算方式
-                        CType(e.DataWindow, DataWindow).BaseItemEditor("FGatherType").Focus()
+                        e.DataWindow.BaseItemEditor("FGatherType").Focus()
                     Case Keys.F12 '实收
-                        CType(e.DataWindow, DataWindow).BaseItemEditor("FCurGatherMoney").Focus()
+                        e.DataWindow.BaseItemEditor("FCurGatherMoney").Focus()
                 End Select
         End Select
     End Sub
@@ -210,7 +210,7 @@ Partial Module ModProc
                 EasyBill.Commands(CType(sender, BillManagerForm))("cmdGridDataSeek").Shortcut = Shortcut.None
                 ' This is a per-machine setting. When nothing is stored it defaults to 1, which
                 ' means barcode search is on.
-                CType(e.DataWindow, DataWindow).BaseItemValue("SearchBarCode") = EasyUser.ReadLocalValue("SearchBarCode", 1)
+                e.DataWindow.BaseItemValue("SearchBarCode") = EasyUser.ReadLocalValue("SearchBarCode", 1)
         End Select
     End Sub
     Private Sub BillEvent_BeginAddNew(ByVal sender As Object, e As Easy.Win.EasyBill.EventHandler.BeginAddNewEventArgs) Handles BillEvent.BeginAddNew
@@ -219,11 +219,11 @@ Partial Module ModProc
                 ' The setting is read again for every new bill, not only at load. Focus then goes
                 ' to the barcode editor when it is visible, and to the product picker when it is
                 ' not.
-                CType(e.DataWindow, DataWindow).BaseItemValue("SearchBarCode") = EasyUser.ReadLocalValue("SearchBarCode", 1)
-                With CType(e.DataWindow, DataWindow).BaseItemEditor("BarCode")
+                e.DataWindow.BaseItemValue("SearchBarCode") = EasyUser.ReadLocalValue("SearchBarCode", 1)
+                With e.DataWindow.BaseItemEditor("BarCode")
                     If .Visible Then
                         .Focus()
-                    Else : CType(e.DataWindow, DataWindow).BaseItemEditor("FProductID").Focus()
+                    Else : e.DataWindow.BaseItemEditor("FProductID").Focus()
                     End If
                 End With
         End Select
@@ -233,7 +233,7 @@ Partial Module ModProc
             Case "MoveInInform"
                 ' The dialog opens showing the bill's current receiving date.
                 Dim frm As New frmGetReceiveDate
-                frm.C1DateEdit1.Value = CType(e.DataWindow, DataWindow).BaseItemValue("FReceiveDate")
+                frm.C1DateEdit1.Value = e.DataWindow.BaseItemValue("FReceiveDate")
                 If frm.ShowDialog() = Windows.Forms.DialogResult.OK Then
                     ' On OK the chosen date is written to the transfer header as yyyy-MM-dd. Any
                     ' other result cancels the step, so the bill is left as it was.
@@ -254,14 +254,14 @@ Partial Module ModProc
                         ' which apply to every item; and bills whose detail names the current
                         ' row's material. Val turns an empty or non-numeric material into 0, so
                         ' only detail rows with material 0 would match then.
-                        e.DynamicFixedFilter = "FBillID<=0 Or FBillID In (Select FBillID from Bill_Discount_Base Where not exists (Select FBillID from Bill_Discount_Detail Where FBillID=Bill_Discount_Base.FBillID) Or exists(Select FBillID from Bill_Discount_Detail Where FBillID=Bill_Discount_Base.FBillID And FMaterielID=" & Val(CType(e.DataWindow, DataWindow).Grid("Bill_SaleOutput_Detail").Item(, "FMaterielID")) & "))"
+                        e.DynamicFixedFilter = "FBillID<=0 Or FBillID In (Select FBillID from Bill_Discount_Base Where not exists (Select FBillID from Bill_Discount_Detail Where FBillID=Bill_Discount_Base.FBillID) Or exists(Select FBillID from Bill_Discount_Detail Where FBillID=Bill_Discount_Base.FBillID And FMaterielID=" & Val(e.DataWindow.Grid("Bill_SaleOutput_Detail").Item(, "FMaterielID")) & "))"
                 End Select
         End Select
     End Sub
     Private Sub BillEvent_OnFormatPrint(ByVal sender As Object, e As Easy.Win.EasyBill.EventHandler.OnFormatPrintEventArgs) Handles BillEvent.OnFormatPrint
         Select Case e.PrintFormatID
             Case "SizeHorizontal"
-                Dim gKu As EasyGrid = CType(e.PrintDataWindow, DataWindow).Grid
+                Dim gKu As EasyGrid = e.PrintDataWindow.Grid
                 ' This returns one row per distinct size on the bill, ordered by size code. Rows
                 ' without a size are labelled 无尺码.
                 Dim sSQL As String = "Select b.FSizeID,IsNull(s.FName,'无尺码') as FSizeName from " & gKu.UpdateTableName & " b left outer join Base_Size s on b.FSizeID=s.FID Where b.FBillID=" & e.BillID & " group by b.FSizeID,s.FCode,s.FName Order by s.FCode"
@@ -287,7 +287,7 @@ Partial Module ModProc
                 Next
                 dtTemp.Dispose()
                 dtTemp = Nothing
-                With CType(e.DataWindow, DataWindow).Grid("DetailSaveGrid")
+                With e.DataWindow.Grid("DetailSaveGrid")
                     Dim nRow As Integer
                     For i As Integer = 0 To .Rows.Count - 1
                         ' Each saved detail row is matched to the printed row with the same
@@ -306,20 +306,20 @@ Partial Module ModProc
     Private Sub BillEvent_BeforeCheck(ByVal sender As Object, e As Easy.Win.EasyBill.EventHandler.CheckEventArgs) Handles BillEvent.BeforeCheck
         ' The check runs only on bills that have an FPeriod editor. Other bills approve without a
         ' date limit.
-        If Not CType(e.DataWindow, DataWindow).BaseItemEditor("FPeriod") Is Nothing Then
+        If Not e.DataWindow.BaseItemEditor("FPeriod") Is Nothing Then
             ' The Period row with FYear = 0 holds the start date of the open month. Bills dated
             ' before it cannot be approved.
-            If CType(e.DataWindow, DataWindow).BaseItemValue("FDate") < Cnn.GetSingleValue("Select FStartDate from Period Where FYear=0") Then
+            If e.DataWindow.BaseItemValue("FDate") < Cnn.GetSingleValue("Select FStartDate from Period Where FYear=0") Then
                 MsgBox("业务日期不能小于本月起始日期【" & Cnn.GetSingleValue("Select FStartDate from Period Where FYear=0") & "】！", MsgBoxStyle.Exclamation, "提示")
                 e.Cancel = True
             End If
         End If
     End Sub
     Private Sub BillEvent_BeforeUnCheck(ByVal sender As Object, e As Easy.Win.EasyBill.EventHandler.BeforeUnCheckEventArgs) Handles BillEvent.BeforeUnCheck
-        If Not CType(e.DataWindow, DataWindow).BaseItemEditor("FPeriod") Is Nothing Then
+        If Not e.DataWindow.BaseItemEditor("FPeriod") Is Nothing Then
             ' "000000" marks data not yet closed by month-end. Any other period value blocks
             ' unapproval.
-            If CType(e.DataWindow, DataWindow).BaseItemValue("FPeriod") <> "000000" Then
+            If e.DataWindow.BaseItemValue("FPeriod") <> "000000" Then
                 MsgBox("当前数据已经月结，不能反审核！", MsgBoxStyle.Exclamation, "提示")
                 e.Cancel = True
             End If

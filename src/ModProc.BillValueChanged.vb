@@ -34,19 +34,19 @@ Partial Module ModProc
                         ' Only a positive product ID loads colour and size rows. When loading
                         ' fails the field is reset to 0, and this check then skips that 0.
                         If CInt(e.NewValue) > 0 Then
-                            Dim AGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")
-                            If GetColorSizeDetail(AGrid, CInt(e.NewValue), CType(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), Integer)) = False Then
+                            Dim AGrid As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
+                            If GetColorSizeDetail(AGrid, CInt(e.NewValue), CType(e.DataWindow.BaseItemValue("FStorageID"), Integer)) = False Then
                                 e.Editor.Value = 0
                             End If
                             ShowPanelMsg(e.DataWindow, AGrid, AGrid.Row)
                         End If
                     Case "BuyNumber"
-                        Dim AGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")
+                        Dim AGrid As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
                         ' Keeps the current detail row's quantity equal to the quick-entry
                         ' quantity.
                         AGrid.Item(, "FNumber") = e.NewValue
                     Case "Discount1"
-                        Dim AGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")
+                        Dim AGrid As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
                         ' Discount1 codes: 0 means no discount, -1 means a discount typed into a
                         ' dialog, and any other value is a discount bill ID looked up in
                         ' Bill_Discount_Base.
@@ -101,20 +101,20 @@ Partial Module ModProc
                     Case "FDiscountBillID"
                         Select Case e.NewValue
                             Case 0
-                                CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountRate") = 1
-                                CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountMoney") = 0
+                                e.DataWindow.BaseItemValue("FDiscountRate") = 1
+                                e.DataWindow.BaseItemValue("FDiscountMoney") = 0
                             Case -1
                                 Dim AData As New frmUDFDiscount
                                 If AData.ShowDialog() = DialogResult.OK Then
                                     If AData.RadioButton1.Checked Then
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountRate") = Val(AData.TextBox1.Text) / 100
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountMoney") = 0
+                                        e.DataWindow.BaseItemValue("FDiscountRate") = Val(AData.TextBox1.Text) / 100
+                                        e.DataWindow.BaseItemValue("FDiscountMoney") = 0
                                     Else
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountRate") = 1
+                                        e.DataWindow.BaseItemValue("FDiscountRate") = 1
                                         ' The amount is measured against the footer total of the
                                         ' detail FMoney column. For example, a total of 500 with
                                         ' 450 entered gives a discount of 50.
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountMoney") = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail").Cols("FMoney").Footer1Value - Val(AData.TextBox2.Text)
+                                        e.DataWindow.BaseItemValue("FDiscountMoney") = e.DataWindow.Grid("Bill_SaleOutput_Detail").Cols("FMoney").Footer1Value - Val(AData.TextBox2.Text)
                                     End If
                                 End If
                                 AData.Dispose()
@@ -123,11 +123,11 @@ Partial Module ModProc
                                 Dim ResultRow As DataRow = Cnn.GetSingleRow("Select FDiscountRate,FDiscountMoney from Bill_Discount_Base Where FBillID=" & Val(e.NewValue & ""))
                                 If ResultRow IsNot Nothing Then
                                     If ResultRow("FDiscountRate") > 0 Then
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountRate") = ResultRow("FDiscountRate")
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountMoney") = 0
+                                        e.DataWindow.BaseItemValue("FDiscountRate") = ResultRow("FDiscountRate")
+                                        e.DataWindow.BaseItemValue("FDiscountMoney") = 0
                                     Else
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountRate") = 1
-                                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FDiscountMoney") = ResultRow("FDiscountMoney")
+                                        e.DataWindow.BaseItemValue("FDiscountRate") = 1
+                                        e.DataWindow.BaseItemValue("FDiscountMoney") = ResultRow("FDiscountMoney")
                                     End If
                                 End If
                         End Select
@@ -136,13 +136,13 @@ Partial Module ModProc
                     Case "FGatherType"
                         If e.NewValue = 0 Then
                             Dim AData As New frmMixPay
-                            AData.PayGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Pay")
+                            AData.PayGrid = e.DataWindow.Grid("Bill_SaleOutput_Pay")
                             ' Passes the combo source text from its sixth character onward as the
                             ' payment types.
                             AData.PayType = Mid(CType(e.Editor, EasyComboBox).SourceString, 6)
-                            AData.SaleMoney = CDbl(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMoney"))
+                            AData.SaleMoney = CDbl(e.DataWindow.BaseItemValue("FMoney"))
                             If AData.ShowDialog() = DialogResult.OK Then
-                                CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FCurGatherMoney") = AData.EasyGrid1.Cols("FMoney").Footer1Value
+                                e.DataWindow.BaseItemValue("FCurGatherMoney") = AData.EasyGrid1.Cols("FMoney").Footer1Value
                             End If
                             AData.Dispose()
                             AData = Nothing
@@ -151,7 +151,7 @@ Partial Module ModProc
                         ' Stores the barcode search switch on this machine as 1 or 0.
                         EasyUser.SaveLocalValue("SearchBarCode", IIf(CBool(e.NewValue), 1, 0))
                     Case "FMemberDiscountRate"
-                        Dim AGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")
+                        Dim AGrid As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
                         ' The member rate only reaches rows whose product, colour and size detail
                         ' has FMemberDiscount set. A rate of 0 is stored as 1, meaning no
                         ' reduction.
@@ -170,24 +170,24 @@ Partial Module ModProc
                     ' Changing the provider or the type clears the grid and reloads the open
                     ' bills. Redraw stays off until the reload is done.
                     Case "FProviderID", "FType"
-                        Dim AEasyGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid
+                        Dim AEasyGrid As EasyGrid = e.DataWindow.Grid
                         AEasyGrid.Redraw = False
                         AEasyGrid.Rows.DeleteAll()
                         ' Shows the provider's payment that has not yet been assigned to any bill.
-                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FLessAbleMoney") = CDbl(Cnn.GetSingleValue("Select isnull(FUnApportionPayMoney,0) from Base_Client Where FID=" & Val(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FProviderID") & "")))
+                        e.DataWindow.BaseItemValue("FLessAbleMoney") = CDbl(Cnn.GetSingleValue("Select isnull(FUnApportionPayMoney,0) from Base_Client Where FID=" & Val(e.DataWindow.BaseItemValue("FProviderID") & "")))
                         ' Type 1 lists every audited stock-in bill that still has a balance. Other
                         ' types list only bills with a negative amount. The balance is rounded to
                         ' 2 decimals so that sub-cent remainders do not count as open. Bills come
                         ' oldest first.
-                        If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FType") = 1 Then
+                        If e.DataWindow.BaseItemValue("FType") = 1 Then
                             Dim Dt As DataTable = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FStockMoney,a.FPayMoney,Round(a.FMoney-isnull(a.FPayMoney,0),2) as FLessMoney From Bill_StockInput_Base a" _
-                            & " Where a.FProviderID=" & Val(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FProviderID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FPayMoney,0),2)<>0 Order By a.FDate")
+                            & " Where a.FProviderID=" & Val(e.DataWindow.BaseItemValue("FProviderID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FPayMoney,0),2)<>0 Order By a.FDate")
                             EasyBill.FillGrid(AEasyGrid, Dt, Nothing, True, False, False, True)
                             Dt.Dispose()
                             Dt = Nothing
                         Else
                             Dim Dt As DataTable = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FStockMoney,a.FPayMoney,Round(a.FMoney-isnull(a.FPayMoney,0),2) as FLessMoney From Bill_StockInput_Base a" _
-                            & " Where a.FProviderID=" & Val(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FProviderID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FPayMoney,0),2)<>0 And a.FMoney<0 Order By a.FDate")
+                            & " Where a.FProviderID=" & Val(e.DataWindow.BaseItemValue("FProviderID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FPayMoney,0),2)<>0 And a.FMoney<0 Order By a.FDate")
                             EasyBill.FillGrid(AEasyGrid, Dt, Nothing, True, False, False, True)
                             Dt.Dispose()
                             Dt = Nothing
@@ -199,21 +199,21 @@ Partial Module ModProc
             Case "SaleGather"
                 Select Case e.Name
                     Case "FClientID", "FType"
-                        Dim AEasyGrid As EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid
+                        Dim AEasyGrid As EasyGrid = e.DataWindow.Grid
                         AEasyGrid.Redraw = False
                         AEasyGrid.Rows.DeleteAll()
                         ' Shows the client's collection that has not yet been assigned to any
                         ' bill.
-                        CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FLessAbleMoney") = CDbl(Cnn.GetSingleValue("Select isnull(FUnApportionGatherMoney,0) from Base_Client Where FID=" & Val(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FClientID") & "")))
-                        If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FType") = 1 Then
+                        e.DataWindow.BaseItemValue("FLessAbleMoney") = CDbl(Cnn.GetSingleValue("Select isnull(FUnApportionGatherMoney,0) from Base_Client Where FID=" & Val(e.DataWindow.BaseItemValue("FClientID") & "")))
+                        If e.DataWindow.BaseItemValue("FType") = 1 Then
                             Dim Dt As DataTable = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FSaleMoney,a.FGatherMoney,Round(a.FMoney-isnull(a.FGatherMoney,0),2) as FLessMoney From Bill_SaleOutput_Base a" _
-                            & " Where a.FClientID=" & Val(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FClientID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FGatherMoney,0),2)<>0 Order By a.FDate")
+                            & " Where a.FClientID=" & Val(e.DataWindow.BaseItemValue("FClientID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FGatherMoney,0),2)<>0 Order By a.FDate")
                             EasyBill.FillGrid(AEasyGrid, Dt, Nothing, True, False, False, True)
                             Dt.Dispose()
                             Dt = Nothing
                         Else
                             Dim Dt As DataTable = Cnn.GetDataTable("Select a.FBillNo,a.FBillID,a.FDate,a.FMoney as FSaleMoney,a.FGatherMoney,Round(a.FMoney-isnull(a.FGatherMoney,0),2) as FLessMoney From Bill_SaleOutput_Base a" _
-                            & " Where a.FClientID=" & Val(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FClientID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FGatherMoney,0),2)<>0 And a.FMoney<0 Order By a.FDate")
+                            & " Where a.FClientID=" & Val(e.DataWindow.BaseItemValue("FClientID") & "") & " And a.FCheck1 =1 And Round(a.FMoney-isnull(a.FGatherMoney,0),2)<>0 And a.FMoney<0 Order By a.FDate")
                             EasyBill.FillGrid(AEasyGrid, Dt, Nothing, True, False, False, True)
                             Dt.Dispose()
                             Dt = Nothing

@@ -33,7 +33,7 @@ Partial Module ModProc
                                 ' When the product detail has a member discount set, the header
                                 ' rate is copied. A header rate of 0 is written as 1.
                                 If Cnn.GetSingleValue(strSQL) Then
-                                    Dim rate As Double = CDbl(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FMemberDiscountRate"))
+                                    Dim rate As Double = CDbl(e.DataWindow.BaseItemValue("FMemberDiscountRate"))
                                     e.Grid.Item(e.Row, "FMemberDiscountRate") = IIf(rate = 0, 1, rate)
                                 End If
                         End Select
@@ -68,7 +68,7 @@ Partial Module ModProc
                                 ' quantity is zeroed, so changing the product leaves no stale
                                 ' quantities.
                                 If e.OldValue > 0 Then
-                                    With CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid")
+                                    With e.DataWindow.Grid("DetailSaveGrid")
                                         Dim i As Integer
                                         For i = 0 To .Rows.Count - 1
                                             ' The For bound is fixed when the loop starts, so
@@ -91,7 +91,7 @@ Partial Module ModProc
                                     Dim MaterielKey As String
                                     Dim pTable As DataTable
                                     MaterielKey = e.Grid.Item(e.Row, "FRowKey")
-                                    With CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid")
+                                    With e.DataWindow.Grid("DetailSaveGrid")
                                         ' Redraw is off while rows are added and is turned back on
                                         ' at 94.
                                         .Redraw = False
@@ -115,9 +115,9 @@ Partial Module ModProc
                                         Next
                                         .Redraw = True
                                     End With
-                                    ShowDynSizeGridData(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), e.NewValue, e.Grid.Item(e.Row, "FRowKey"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DynInputGrid"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid"), 1)
+                                    ShowDynSizeGridData(e.DataWindow.BaseItemValue("FStorageID"), e.NewValue, e.Grid.Item(e.Row, "FRowKey"), e.DataWindow.Grid("DynInputGrid"), e.DataWindow.Grid("DetailSaveGrid"), 1)
                                 Else
-                                    ShowDynSizeGridData(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), e.NewValue, e.Grid.Item(e.Row, "FRowKey"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DynInputGrid"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid"), 0)
+                                    ShowDynSizeGridData(e.DataWindow.BaseItemValue("FStorageID"), e.NewValue, e.Grid.Item(e.Row, "FRowKey"), e.DataWindow.Grid("DynInputGrid"), e.DataWindow.Grid("DetailSaveGrid"), 0)
                                 End If
                         End Select
                     Case "DynInputGrid"
@@ -125,16 +125,16 @@ Partial Module ModProc
                             Case e.Grid.Cols.IndexOf("FTotalNumber", False)
                                 ' Editing the total column writes the grid's footer sum back into
                                 ' FNumber on the sum grid.
-                                CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSumGrid").Item(Nothing, "FNumber") = e.Grid.Cols.Item(e.Col).Footer1Value
+                                e.DataWindow.Grid("DetailSumGrid").Item(Nothing, "FNumber") = e.Grid.Cols.Item(e.Col).Footer1Value
                             Case Else
                                 If Left(e.Grid.Cols.Item(e.Col).FieldName, 6) = "FSize_" Then
                                     Dim iMaterielID As Integer
                                     Dim iRowKey As String
-                                    With CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSumGrid")
+                                    With e.DataWindow.Grid("DetailSumGrid")
                                         iMaterielID = .Item(Nothing, "FMaterielID")
                                         iRowKey = .Item(Nothing, "FRowKey")
                                     End With
-                                    Dim pGrid As Easy.Win.EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid")
+                                    Dim pGrid As Easy.Win.EasyGrid = e.DataWindow.Grid("DetailSaveGrid")
                                     ' The column Tag holds the size ID. A saved row is matched on
                                     ' row key, product, colour and size together.
                                     Dim i As Integer = pGrid.FindRow("FRowKey", iRowKey, "FMaterielID", iMaterielID, "FColorID", e.Grid.Item(e.Row, "FColorID"), "FSizeID", e.Grid.Cols.Item(e.Col).Tag)

@@ -254,7 +254,7 @@ Partial Module ModProc
             Case "StockOrder", "StockInput", "OtherInput", "SaleOrder", "BatchSaleOut", "OtherOutput", "MoveBill", "MoveInApply", "MoveInInform", "CheckBill", "CheckInput"
                 Select Case e.Name
                     Case "DetailSumGrid"
-                        Dim tmpGrid As EasyGrid = CType(e.DataWindow, DataWindow).Grid("DetailSaveGrid")
+                        Dim tmpGrid As EasyGrid = e.DataWindow.Grid("DetailSaveGrid")
                         Dim Ix As Integer
                         ' Redraw is switched off and the deletions are batched between BeginDelete
                         ' and EndDelete. Both are restored after the loop.
@@ -284,7 +284,7 @@ Partial Module ModProc
                         ' DynInputGrid is reset only when the row being deleted is the only one left in the
                         ' summary grid: this runs before the delete, so the count still includes it.
                         If e.Grid.Rows.Count <= 1 Then
-                            CType(e.DataWindow, DataWindow).Grid("DynInputGrid")?.Reset()
+                            e.DataWindow.Grid("DynInputGrid")?.Reset()
                         End If
                 End Select
             Case Else

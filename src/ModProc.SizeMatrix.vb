@@ -25,13 +25,13 @@ Partial Module ModProc
         Select Case e.TemplateID
             Case "StockOrder", "StockInput", "OtherInput", "SaleOrder", "BatchSaleOut", "OtherOutput", _
                     "MoveBill", "MoveInApply", "MoveInInform", "CheckBill", "CheckInput"
-                Dim Temp_DynInputGrid As Easy.Win.EasyGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DynInputGrid")
+                Dim Temp_DynInputGrid As Easy.Win.EasyGrid = e.DataWindow.Grid("DynInputGrid")
                 ' Templates whose layout has no DynInputGrid are skipped.
                 If Temp_DynInputGrid Is Nothing = False Then
-                    ShowDynSizeGridData(CType(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), Integer), _
-                         CType(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSumGrid").Item(Nothing, "FMaterielID", BufferNameEnum.GridBuffer, True), Integer), _
-                         CType(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSumGrid").Item(Nothing, "FRowKey", BufferNameEnum.GridBuffer, True), String), _
-                         Temp_DynInputGrid, CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid"), 0)
+                    ShowDynSizeGridData(CType(e.DataWindow.BaseItemValue("FStorageID"), Integer), _
+                         CType(e.DataWindow.Grid("DetailSumGrid").Item(Nothing, "FMaterielID", BufferNameEnum.GridBuffer, True), Integer), _
+                         CType(e.DataWindow.Grid("DetailSumGrid").Item(Nothing, "FRowKey", BufferNameEnum.GridBuffer, True), String), _
+                         Temp_DynInputGrid, e.DataWindow.Grid("DetailSaveGrid"), 0)
                 End If
         End Select
 
@@ -318,9 +318,9 @@ Partial Module ModProc
                         If e.NewRow <> e.OldRow Then
                             ' Rebuilds the size grid from the newly selected summary row, always
                             ' with live stock (ShowStockType 0).
-                            ShowDynSizeGridData(CType(CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID"), Integer), CType(e.Grid.Item(e.NewRow, "FMaterielID", BufferNameEnum.GridBuffer, True), Integer), _
+                            ShowDynSizeGridData(CType(e.DataWindow.BaseItemValue("FStorageID"), Integer), CType(e.Grid.Item(e.NewRow, "FMaterielID", BufferNameEnum.GridBuffer, True), Integer), _
                                 CType(e.Grid.Item(e.NewRow, "FRowKey", BufferNameEnum.GridBuffer, True), String), _
-                                CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DynInputGrid"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("DetailSaveGrid"), 0)
+                                e.DataWindow.Grid("DynInputGrid"), e.DataWindow.Grid("DetailSaveGrid"), 0)
                         End If
                 End Select
         End Select

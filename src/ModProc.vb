@@ -110,16 +110,16 @@ Partial Module ModProc
                 Select Case e.Name
                     Case "BarCode"
                         ' This only acts when the bill is not being browsed.
-                        If CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).OperateMode <> OperateModeEnum.Browse Then
+                        If e.DataWindow.OperateMode <> OperateModeEnum.Browse Then
                             e.Editor.Text = ""
                             Dim dt As Data.DataTable
                             Dim DetailGrid As Easy.Win.EasyGrid
                             dt = ModMain.EasyBase.BaseSelect("Base_Materiel", "Base_Materiel.FDisabled=0")
                             ' A Nothing result ends here without opening the picker.
                             If dt Is Nothing Then Exit Sub
-                            DetailGrid = CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).Grid("Bill_SaleOutput_Detail")
+                            DetailGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
                             ' Only the first returned product is passed to the picker.
-                            If GetColorSizeDetail(DetailGrid, dt.Rows(0)("FID"), CType(e.DataWindow, Easy.Win.EasyBill.DataWindow).BaseItemValue("FStorageID")) Then
+                            If GetColorSizeDetail(DetailGrid, dt.Rows(0)("FID"), e.DataWindow.BaseItemValue("FStorageID")) Then
                                 ShowPanelMsg(e.DataWindow, DetailGrid, DetailGrid.Row)
                             End If
                             dt.Dispose()
