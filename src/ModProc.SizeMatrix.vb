@@ -176,8 +176,6 @@ Partial Module ModProc
             col = Nothing
         End If
         '---------------　赋值
-        Dim colRow As Int32
-        colRow = DetailSaveGrid.FindRow(MaterielID, 0, "FMaterielID")
 
         ' One summary row owns many saved lines, one per colour and size. Lines match on both
         ' RowKey and MaterielID.
