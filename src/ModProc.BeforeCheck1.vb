@@ -70,10 +70,10 @@ Partial Module ModProc
             Case "CheckBill"
                 Dim iStorage As Integer = e.DataWindow.BaseItemValue("FStorageID")
                 ' Apostrophes are doubled so the date can sit inside a quoted SQL literal.
-                Dim dCheckdate As String = Replace(CStr(e.DataWindow.BaseItemValue("FDate")), "'", "''")
+                Dim sCheckDate As String = Replace(CStr(e.DataWindow.BaseItemValue("FDate")), "'", "''")
                 ' Selects non-zero snapshot lines for this warehouse and date that appear on no
                 ' count bill for the same warehouse and date.
-                Dim sSQL As String = "Select a.FMaterielID,a.FColorID,a.FSizeID,a.FStockNumber,m.FPrice from Materiel_Stock_Check a Inner Join Base_Materiel m on a.FMaterielID=m.FID left outer join (Select cast(b.FMaterielID as varchar(10))+'/'+cast(b.FColorID as varchar(10))+'/'+cast(b.FSizeID as varchar(10)) as FKey from Bill_StorageCheck_Base a Inner Join Bill_StorageCheck_Detail b on a.FBillID=b.FBillID where a.FStorageID=" & iStorage & " And a.FDate='" & dCheckdate & "') b on cast(a.FMaterielID as varchar(10))+'/'+cast(a.FColorID as varchar(10))+'/'+cast(a.FSizeID as varchar(10))=b.FKey Where a.FStorageID=" & iStorage & " And a.FDate='" & dCheckdate & "' And a.FStockNumber<>0 And b.FKey Is Null"
+                Dim sSQL As String = "Select a.FMaterielID,a.FColorID,a.FSizeID,a.FStockNumber,m.FPrice from Materiel_Stock_Check a Inner Join Base_Materiel m on a.FMaterielID=m.FID left outer join (Select cast(b.FMaterielID as varchar(10))+'/'+cast(b.FColorID as varchar(10))+'/'+cast(b.FSizeID as varchar(10)) as FKey from Bill_StorageCheck_Base a Inner Join Bill_StorageCheck_Detail b on a.FBillID=b.FBillID where a.FStorageID=" & iStorage & " And a.FDate='" & sCheckDate & "') b on cast(a.FMaterielID as varchar(10))+'/'+cast(a.FColorID as varchar(10))+'/'+cast(a.FSizeID as varchar(10))=b.FKey Where a.FStorageID=" & iStorage & " And a.FDate='" & sCheckDate & "' And a.FStockNumber<>0 And b.FKey Is Null"
                 Dim dt As DataTable = Cnn.GetDataTable(sSQL)
                 If dt.Rows.Count > 0 Then
                     Select Case (MsgBox("有【" & dt.Rows.Count & "】条库存数据未盘到，是否让系统自动添加到本盘点单内？", MsgBoxStyle.Question + MsgBoxStyle.YesNoCancel, "提示"))
@@ -90,7 +90,7 @@ Partial Module ModProc
                                     ' The summary holds the snapshot total over all colours and
                                     ' sizes. For example, 10 at price 25.5 gives book money 255,
                                     ' counted stock 0, and margin -10 and -255.
-                                    dStockNumber = Cnn.GetSingleValue("Select sum(FStockNumber) from Materiel_Stock_Check Where FMaterielID=" & drCur("FMaterielID") & " And FStorageID=" & iStorage & " And FDate='" & dCheckdate & "'")
+                                    dStockNumber = Cnn.GetSingleValue("Select sum(FStockNumber) from Materiel_Stock_Check Where FMaterielID=" & drCur("FMaterielID") & " And FStorageID=" & iStorage & " And FDate='" & sCheckDate & "'")
                                     ' FOrder is the bill's highest order plus 1, so the first row
                                     ' gets 1.
                                     sSQL = "Insert Into Bill_StorageCheck_DetailSum(FBillID,FOrder,FRowKey,FMaterielID,FAccountNumber,FPrice,FAccountMoney,FStockNumber,FStockMoney,FMarginNumber,FMarginMoney)Values(" & e.BillID & "," & Cnn.GetSingleValue("Select IsNull(Max(FOrder),0)+1 from Bill_StorageCheck_DetailSum Where FBillID=" & e.BillID) & ",'" & rowkey & "'," & drCur("FMaterielID") & "," & dStockNumber & "," & drCur("FPrice") & "," & Math.Round(dStockNumber * drCur("FPrice"), 2) & ",0,0," & dStockNumber * -1 & "," & Math.Round(dStockNumber * drCur("FPrice"), 2) * -1 & ")"

@@ -46,12 +46,12 @@ Partial Module ModProc
                             e.Editor.Text = ""
                             Dim dtMateriel As DataTable = EasyBase.BaseSelect("Base_Materiel", "Base_Materiel.FDisabled=0", "", False)
                             If Not dtMateriel Is Nothing Then
-                                Dim gKu As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
+                                Dim DetailGrid As EasyGrid = e.DataWindow.Grid("Bill_SaleOutput_Detail")
                                 ' Only the first selected material is passed on. The colour and
                                 ' size rows are built against the storage currently chosen on the
                                 ' bill.
-                                If GetColorSizeDetail(gKu, CInt(dtMateriel.Rows(0).Item("FID")), e.DataWindow.BaseItemValue("FStorageID")) Then
-                                    ShowPanelMsg(e.DataWindow, gKu, gKu.Row)
+                                If GetColorSizeDetail(DetailGrid, CInt(dtMateriel.Rows(0).Item("FID")), e.DataWindow.BaseItemValue("FStorageID")) Then
+                                    ShowPanelMsg(e.DataWindow, DetailGrid, DetailGrid.Row)
                                 End If
                                 dtMateriel.Dispose()
                                 dtMateriel = Nothing
@@ -261,18 +261,18 @@ Partial Module ModProc
     Private Sub BillEvent_OnFormatPrint(ByVal sender As Object, e As Easy.Win.EasyBill.EventHandler.OnFormatPrintEventArgs) Handles BillEvent.OnFormatPrint
         Select Case e.PrintFormatID
             Case "SizeHorizontal"
-                Dim gKu As EasyGrid = e.PrintDataWindow.Grid
+                Dim PrintGrid As EasyGrid = e.PrintDataWindow.Grid
                 ' This returns one row per distinct size on the bill, ordered by size code. Rows
                 ' without a size are labelled 无尺码.
-                Dim sSQL As String = "Select b.FSizeID,IsNull(s.FName,'无尺码') as FSizeName from " & gKu.UpdateTableName & " b left outer join Base_Size s on b.FSizeID=s.FID Where b.FBillID=" & e.BillID & " group by b.FSizeID,s.FCode,s.FName Order by s.FCode"
+                Dim sSQL As String = "Select b.FSizeID,IsNull(s.FName,'无尺码') as FSizeName from " & PrintGrid.UpdateTableName & " b left outer join Base_Size s on b.FSizeID=s.FID Where b.FBillID=" & e.BillID & " group by b.FSizeID,s.FCode,s.FName Order by s.FCode"
                 Dim dtTemp As DataTable = Cnn.GetDataTable(sSQL)
                 ' The size columns go in at FNumber's position, and nInsert advances each time, so
                 ' they keep their query order and push FNumber to the right. Example: with FNumber
                 ' at column 5 and three sizes, the sizes take columns 5, 6 and 7, and FNumber
                 ' moves to 8.
-                Dim nInsert As Integer = gKu.Cols.IndexOf("FNumber")
+                Dim nInsert As Integer = PrintGrid.Cols.IndexOf("FNumber")
                 For Each dr As DataRow In dtTemp.Rows
-                    With gKu.Cols.Insert(nInsert)
+                    With PrintGrid.Cols.Insert(nInsert)
                         .Caption = dr("FSizeName")
                         ' The field name carries the size ID, which is how the loop below finds
                         ' the column for each saved row. Example: size 12 becomes FSize_12.
@@ -293,11 +293,11 @@ Partial Module ModProc
                         ' Each saved detail row is matched to the printed row with the same
                         ' material and colour. Its quantity is added to that row's size column, so
                         ' repeated material, colour and size rows add up.
-                        nRow = gKu.FindRow("FMaterielID", .Item(i, "FMaterielID", EasyGrid.BufferNameEnum.Current), "FColorID", .Item(i, "FColorID", EasyGrid.BufferNameEnum.Current), 0, False, False)
+                        nRow = PrintGrid.FindRow("FMaterielID", .Item(i, "FMaterielID", EasyGrid.BufferNameEnum.Current), "FColorID", .Item(i, "FColorID", EasyGrid.BufferNameEnum.Current), 0, False, False)
                         ' A saved row with no matching printed row is skipped and does not appear
                         ' in the size columns.
                         If nRow >= 0 Then
-                            gKu.Item(nRow, "FSize_" & .Item(i, "FSizeID", EasyGrid.BufferNameEnum.Current)) += .Item(i, "FNumber", EasyGrid.BufferNameEnum.Current)
+                            PrintGrid.Item(nRow, "FSize_" & .Item(i, "FSizeID", EasyGrid.BufferNameEnum.Current)) += .Item(i, "FNumber", EasyGrid.BufferNameEnum.Current)
                         End If
                     Next
                 End With

@@ -73,7 +73,7 @@ Partial Module ModProc
                                         For i = 0 To .Rows.Count - 1
                                             ' The For bound is fixed when the loop starts, so
                                             ' after a deletion this guard stops reads past the
-                                            ' last row. Stepping i back at 69 re-checks the row
+                                            ' last row. Stepping i back re-checks the row
                                             ' that moved into the deleted slot.
                                             If (i < .Rows.Count) AndAlso (.Item(i, "FRowKey") = e.Grid.Item(e.Row, "FRowKey")) AndAlso (.Item(i, "FMaterielID") = e.OldValue) Then
                                                 .Rows.Delete(i)
@@ -93,7 +93,7 @@ Partial Module ModProc
                                     MaterielKey = e.Grid.Item(e.Row, "FRowKey")
                                     With e.DataWindow.Grid("DetailSaveGrid")
                                         ' Redraw is off while rows are added and is turned back on
-                                        ' at 94.
+                                        ' after the loop.
                                         .Redraw = False
                                         ' The join on FID pairs every colour with every size of
                                         ' the product. For example, 3 colours and 4 sizes give 12
@@ -129,22 +129,22 @@ Partial Module ModProc
                             Case Else
                                 If Left(e.Grid.Cols.Item(e.Col).FieldName, 6) = "FSize_" Then
                                     Dim iMaterielID As Integer
-                                    Dim iRowKey As String
+                                    Dim sRowKey As String
                                     With e.DataWindow.Grid("DetailSumGrid")
                                         iMaterielID = .Item(Nothing, "FMaterielID")
-                                        iRowKey = .Item(Nothing, "FRowKey")
+                                        sRowKey = .Item(Nothing, "FRowKey")
                                     End With
                                     Dim pGrid As Easy.Win.EasyGrid = e.DataWindow.Grid("DetailSaveGrid")
                                     ' The column Tag holds the size ID. A saved row is matched on
                                     ' row key, product, colour and size together.
-                                    Dim i As Integer = pGrid.FindRow("FRowKey", iRowKey, "FMaterielID", iMaterielID, "FColorID", e.Grid.Item(e.Row, "FColorID"), "FSizeID", e.Grid.Cols.Item(e.Col).Tag)
+                                    Dim i As Integer = pGrid.FindRow("FRowKey", sRowKey, "FMaterielID", iMaterielID, "FColorID", e.Grid.Item(e.Row, "FColorID"), "FSizeID", e.Grid.Cols.Item(e.Col).Tag)
                                     ' A zero quantity is not stored and deletes any existing row.
                                     ' On CheckBill, a zero is written, so a counted zero stays on
                                     ' the bill.
                                     If e.NewValue <> 0 Or e.TemplateID = "CheckBill" Then
                                         If i = -1 Then i = pGrid.Rows.Insert()
 
-                                        pGrid.Item(i, "FRowKey") = iRowKey
+                                        pGrid.Item(i, "FRowKey") = sRowKey
                                         pGrid.Item(i, "FMaterielID") = iMaterielID
                                         pGrid.Item(i, "FColorID") = e.Grid.Item(e.Row, "FColorID")
                                         pGrid.Item(i, "FSizeID") = e.Grid.Cols.Item(e.Col).Tag
