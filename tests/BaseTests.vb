@@ -2,7 +2,7 @@ Imports System.Configuration
 Imports System.IO
 Imports 中易服装鞋业进销存管理系统
 
-''' <summary>Base data: products, colours, sizes, barcodes, labels, spelling, import, About: jobs B1–B8.</summary>
+''' <summary>Base data: products, colours, sizes, barcodes, labels, spelling, import, About.</summary>
 Public Class BaseTests
     Inherits ProgramTest
 

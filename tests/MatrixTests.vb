@@ -2,7 +2,7 @@ Imports System.Configuration
 Imports System.IO
 Imports 中易服装鞋业进销存管理系统
 
-''' <summary>Bills with the size matrix: jobs M1–M10.</summary>
+''' <summary>Bills with the size matrix.</summary>
 Public Class MatrixTests
     Inherits ProgramTest
 

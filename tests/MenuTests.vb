@@ -1,6 +1,6 @@
 Imports 中易服装鞋业进销存管理系统
 
-''' <summary>The main menu's commands and their forms: jobs N1–N8.</summary>
+''' <summary>The main menu's commands and their forms.</summary>
 Public Class MenuTests
     Inherits ProgramTest
 

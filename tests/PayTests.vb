@@ -1,6 +1,6 @@
 Imports 中易服装鞋业进销存管理系统
 
-''' <summary>Payments to providers and collections from clients (StockPay, SaleGather): jobs P1–P6.</summary>
+''' <summary>Payments to providers and collections from clients (StockPay, SaleGather).</summary>
 Public Class PayTests
     Inherits ProgramTest
 

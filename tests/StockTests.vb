@@ -1,6 +1,6 @@
 Imports 中易服装鞋业进销存管理系统
 
-''' <summary>Transfers, stock-taking, stock checks and periods: jobs S1–S10.</summary>
+''' <summary>Transfers, stock-taking, stock checks and periods.</summary>
 Public Class StockTests
     Inherits ProgramTest
 

@@ -1,6 +1,6 @@
 Imports 中易服装鞋业进销存管理系统
 
-''' <summary>The till (SaleOutput): jobs T1–T14.</summary>
+''' <summary>The till (SaleOutput).</summary>
 Public Class TillTests
     Inherits ProgramTest
 
